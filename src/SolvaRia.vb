@@ -214,7 +214,7 @@ Public Class SolvaRia
             oGisDispPropsItem.FilterShpName.Add("*VGG")
             oGisDispPropsItem.FilterExpressionStrings.Add("VGG = 5")
             oGisDispPropsItem.LayerName = layerPrefix.Replace("??????", "BG___L")
-            oGisDispPropsItem.LayerColorRGB = "4"
+            oGisDispPropsItem.LayerColor256 = "4"
             oGisDispPropsItem.LayerLinetypeName = "HMapDKM_LandG_01"
             oGisDispProps.Add(oGisDispPropsItem)
         End If
@@ -223,7 +223,7 @@ Public Class SolvaRia
             oGisDispPropsItem.FilterShpName.Add("*VGG_V2")
             oGisDispPropsItem.FilterExpressionStrings.Add("VGG = 5")
             oGisDispPropsItem.LayerName = layerPrefix.Replace("??????", "BG___L")
-            oGisDispPropsItem.LayerColorRGB = "4"
+            oGisDispPropsItem.LayerColor256 = "4"
             oGisDispPropsItem.LayerLinetypeName = "HMapDKM_LandG_01"
             oGisDispProps.Add(oGisDispPropsItem)
         End If

@@ -512,7 +512,7 @@ Partial Public Class TORTERIOGisDataset
                                 ' For a point, the single Z or M value is the first value of the
                                 ' first part. M values go into the same constructor slot as Z.
                                 Dim tZValue As Double = tShpReader.GetShapeZData(i)(0)(0)
-                                tRow("TORTERIOGeomOBJ") = New TORTERIOGisGeom.GisPoint(tGeomShp(0)(0), tZValue, False)
+                                tRow("TORTERIOGeomOBJ") = New TORTERIOGisGeom.GisPoint(tGeomShp(0)(0), tZValue, True)
                             ElseIf tGisSubType = GisSubType.XYM Then
                                 Dim tMValue As Double = tShpReader.GetShapeMDataD(i)(0)(0)
                                 tRow("TORTERIOGeomOBJ") = New TORTERIOGisGeom.GisPoint(tGeomShp(0)(0), tMValue, False)
@@ -1617,9 +1617,9 @@ Partial Public Class TORTERIOGisDataset
                     Case GetType(Integer)
                         Row.Item(Fieldname) = Integer.Parse(NewValue.ToString)
                     Case GetType(Boolean)
-                        ' Only "1", "-1" or text starting with "Y" count as true. For example,
-                        ' "YES" gives True and "TRUE" gives False.
-                        Row.Item(Fieldname) = ((NewValue.ToString = "1") OrElse (NewValue.ToString = "-1") OrElse Left(NewValue.ToString, 1) = "Y")
+                        ' Only "1", "-1" or text starting with "Y" or "T" count as true. For example,
+                        ' "YES", "T" (a DBF logical) and "True" give True, and "N" gives False.
+                        Row.Item(Fieldname) = ((NewValue.ToString = "1") OrElse (NewValue.ToString = "-1") OrElse Left(NewValue.ToString, 1) = "Y" OrElse Left(NewValue.ToString, 1) = "T")
                     Case GetType(DateTime)
 
                     Case GetType(Short)

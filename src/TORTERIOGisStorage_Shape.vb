@@ -1,4 +1,4 @@
-Imports SolvaRiaLib.ShapeFileLib
+Imports EGIS.ShapeFileLib
 
 Public Class TORTERIOGisStorage_Shape
 #Region "Typing"
