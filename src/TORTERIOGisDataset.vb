@@ -932,7 +932,9 @@ Partial Public Class TORTERIOGisDataset
         Dim tSuccess As Boolean = True
 
         For Each tCol As DataColumn In Columns
-            If tCol.ColumnName.Length > NameLengthMax Then
+            ' The geometry column is never written and keeps its name, under which every row's
+            ' geometry is read.
+            If tCol.ColumnName.Length > NameLengthMax AndAlso tCol.ColumnName <> "TORTERIOGeomOBJ" Then
                 ' Shortened names keep the first NameLengthMax - 1 characters and get one more
                 ' character from a candidate list. The candidates are the original character at
                 ' position NameLengthMax, then the last character, then 1-9 and A-Z. With 10,
