@@ -106,7 +106,7 @@ Public Class SolvaRia
             oGisDispPropsItem.FilterShpName.Add("*")
             ' A text is drawn only when TXVALUE is not empty. Layer, alignment, rotation, size,
             ' style and content are all taken from the record's own columns.
-            oGisDispPropsItem.FilterExpressionStrings.Add("TXVALUE != ''")
+            oGisDispPropsItem.FilterExpressionStrings.Add("TXVALUE <> ''")
             oGisDispPropsItem.LayerName = "<<LAYNAME>>"
             oGisDispPropsItem.LayerColor256 = "7"
             oGisDispPropsItem.LayerLinetypeName = "<<LAYLINTYPE>>"
@@ -127,7 +127,7 @@ Public Class SolvaRia
             oGisDispPropsItem.FilterShpName.Add("*")
             ' A block is drawn only when BLNAME is not empty. Block name, rotation and scale come
             ' from the record, and BLSCALE feeds all three axes, so scaling is always uniform.
-            oGisDispPropsItem.FilterExpressionStrings.Add("BLNAME != ''")
+            oGisDispPropsItem.FilterExpressionStrings.Add("BLNAME <> ''")
             oGisDispPropsItem.LayerName = "<<LAYNAME>>"
             oGisDispPropsItem.LayerColor256 = "7"
             oGisDispPropsItem.LayerLinetypeName = "<<LAYLINTYPE>>"
@@ -907,11 +907,13 @@ Public Class SolvaRia
             oGisDispPropsItem.EntTransparency = "<<TRANSP>>"
             oGisDispPropsItem.EntRotationDegree = "<<ROTATION>>"
 
+            oGisDispPropsItem.TextUse = True
             oGisDispPropsItem.TextValue = "<<TEXT>>"
             oGisDispPropsItem.TextSize = "<<TEXTSIZE>>"
             oGisDispPropsItem.TextStyleName = "<<TEXTSTYLE>>"
             oGisDispPropsItem.TextAlignment = "<<TEXTALIGN>>"
 
+            oGisDispPropsItem.BlockUse = True
             oGisDispPropsItem.BlockName = "<<BLOCKNAME>>"
             oGisDispPropsItem.BlockScaleX = "<<BLOCKSCALX>>"
             oGisDispPropsItem.BlockScaleY = "<<BLOCKSCALY>>"

@@ -1094,7 +1094,7 @@ Public Class TORTERIOGisDisplay
 
                             ' Any code not listed, including the constructor's "DEFAULT", gives
                             ' bottom-left.
-                            Select Case Me.TextAlignment
+                            Select Case Me.getString(Me.TextAlignment, Row)
                                 Case "BL", "LL"
 
                                     ptDBText.VerticalMode = TextVerticalMode.TextBottom

@@ -60,4 +60,71 @@ Public Class ImportTests
         Assert.Equal("4", Layer(Doc, "K_AL_DK_BG___L_LP$KA_0_$").Color.ToString)
     End Sub
 
+    ''' <summary>
+    ''' A drawing exported by getDatasetFromCAD and saveDatasetToSHP comes back with the generic rules:
+    ''' its layer with colour, linetype and lineweight, the entities' own colours, and a text.
+    ''' </summary>
+    <Fact>
+    Public Sub GenericImport_DrawingThroughShapefiles()
+        Dim Source As Bricscad.ApplicationServices.Document = NewDocument()
+        Dim Db As Database = Source.Database
+        Using TrAct As Transaction = Db.TransactionManager.StartTransaction
+            Db.LoadLineTypeFile("HMapDKM_KG_S1", HostApplicationServices.Current.FindFile("ISHOOC.LIN", Db, FindFileHint.Default))
+            Dim Layers As LayerTable = CType(TrAct.GetObject(Db.LayerTableId, Teigha.DatabaseServices.OpenMode.ForWrite), LayerTable)
+            Dim Linetypes As LinetypeTable = CType(TrAct.GetObject(Db.LinetypeTableId, Teigha.DatabaseServices.OpenMode.ForRead), LinetypeTable)
+            Layers.Add(New LayerTableRecord With {.Name = "ROADS", .Color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByAci, 3),
+                       .LinetypeObjectId = Linetypes("HMapDKM_KG_S1"), .LineWeight = LineWeight.LineWeight035})
+            Dim ModSp As BlockTableRecord = TORTERIOAcadConn.getModelSpace(TrAct, Db, Teigha.DatabaseServices.OpenMode.ForWrite)
+            Dim Road As New Polyline
+            Road.AddVertexAt(0, New Point2d(0, 0), 0, 0, 0)
+            Road.AddVertexAt(1, New Point2d(50, 10), 0, 0, 0)
+            Road.Layer = "ROADS"
+            Road.Color = Teigha.Colors.Color.FromRgb(255, 128, 0)
+            ModSp.AppendEntity(Road)
+            Dim Label As New DBText With {.TextString = "Main St", .Height = 2.5, .Position = New Point3d(5, 5, 0), .Rotation = Math.PI / 6}
+            Label.Layer = "ROADS"
+            ModSp.AppendEntity(Label)
+            TrAct.Commit()
+        End Using
+
+        Dim Folder As String = ScratchFolder()
+        For Each Kind As TORTERIOGisDataset.GisType In {TORTERIOGisDataset.GisType.PolyLine, TORTERIOGisDataset.GisType.Point}
+            Dim Exported As TORTERIOGisDataset = TORTERIOGisDataset.getDatasetFromCAD(Source, "ROADS", "", "", False, Kind, True, True, False)
+            Assert.True(Exported.saveDatasetToSHP(IO.Path.Combine(Folder, Kind.ToString & ".shp"), False, False, True))
+        Next
+
+        Dim Doc As Bricscad.ApplicationServices.Document = NewDocument()
+        For Each Kind As String In {"PolyLine", "Point"}
+            Assert.True(TORTERIOGisDataset.getDatasetFromSHP(IO.Path.Combine(Folder, Kind & ".shp")).drawObjects(Doc, SolvaRia.getGenericDispProps))
+        Next
+        Dim Roads As LayerTableRecord = Layer(Doc, "ROADS")
+        Assert.Equal("3", Roads.Color.ToString)
+        Assert.Equal("HMapDKM_KG_S1", LinetypeName(Doc, Roads.LinetypeObjectId))
+        Assert.Equal(LineWeight.LineWeight035, Roads.LineWeight)
+        Dim Ents As List(Of Entity) = Drawn(Doc)
+        Dim Line As Polyline = Ents.OfType(Of Polyline).Single
+        Assert.Equal({"ROADS", "255,128,0", "ByLayer"}, {Line.Layer, Line.Color.ToString, Line.Linetype})
+        Assert.Equal(New Point2d(50, 10), Line.GetPoint2dAt(1))
+        Dim Text As DBText = Ents.OfType(Of DBText).Single
+        Assert.Equal({"Main St", "ROADS"}, {Text.TextString, Text.Layer})
+        Assert.Equal(2.5, Text.Height, 6)
+        Assert.Equal(Math.PI / 6, Text.Rotation, 6)
+        Assert.Equal(New Point3d(5, 5, 0), Text.AlignmentPoint)
+    End Sub
+
+    ''' <summary>With createEEDfromRowData every drawn entity carries its record as extended data.</summary>
+    <Fact>
+    Public Sub Import_RecordAsExtendedData()
+        Dim Doc As Bricscad.ApplicationServices.Document = NewDocument()
+        Dim Dataset As TORTERIOGisDataset = TORTERIOGisDataset.getDatasetFromSHP(DkmFiles()(1))
+        Assert.True(Dataset.drawObjects(Doc, SolvaRia.getDmkDispProps_DKMOLD, True))
+        Dim XData As List(Of String) = Drawn(Doc).First.XData.Select(Function(V) CStr(V.Value)).ToList
+        Assert.Equal("TORTERIOGisGeom_RowData", XData(0))
+        Assert.Equal("TABLENAME:K1VGG", XData(1))
+        Assert.Contains("VGG  ...  3", XData)
+        Using TrAct As Transaction = Doc.Database.TransactionManager.StartTransaction
+            Assert.True(CType(TrAct.GetObject(Doc.Database.RegAppTableId, Teigha.DatabaseServices.OpenMode.ForRead), RegAppTable).Has("TORTERIOGisGeom_RowData"))
+        End Using
+    End Sub
+
 End Class
