@@ -1053,8 +1053,9 @@ Public Class TORTERIOGisGeom
                     Next
                 End If
                 If Me.pIslands IsNot Nothing Then
+                    ' Islands are held counter-clockwise, so their negative areas are added.
                     For Each Poly As GisPolylineItem In Me.pIslands
-                        Value -= Poly.Area
+                        Value += Poly.Area
                     Next
                 End If
                 Return Value

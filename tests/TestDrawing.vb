@@ -1,3 +1,7 @@
+' The drawing, the active document and the messages are one for the whole process, as in the CAD
+' program, so the tests run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>What the tests share: a new drawing as the host opens it, its model space, a scratch folder.</summary>
 Public Module TestDrawing
 
