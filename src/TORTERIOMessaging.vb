@@ -35,7 +35,7 @@ Namespace TORTERIOTools
         ''' </summary>
         Public Sub MessageAdd2(Text As String, Optional Ex As Exception = Nothing, Optional MsgType As MsgTypes = MsgTypes.Undefined, Optional ShowNow As Boolean = False, Optional Owner As System.Windows.Forms.IWin32Window = Nothing)
             If Ex IsNot Nothing Then Text &= " (" & Ex.Message & ")"
-            Console.Error.WriteLine("MSG: " & Text) : pLastID += 1
+            pLastID += 1
             pMessages.Add(New Message With {.ID = pLastID, .Text = Text, .MsgType = MsgType})
             If ShowNow Then MessagesShow(pLastID - 1, MsgType, Owner)
         End Sub
