@@ -53,7 +53,7 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
         Friend Overrides Function Describe() As String
-            Return """" & TextString & """ height " & Host.Format(Height) & " rotation " & Host.Format(Rotation) & " style " & TextStyleName &
+            Return """" & TextString & """ height " & GeometryText.Number(Height) & " rotation " & GeometryText.Number(Rotation) & " style " & TextStyleName &
                 " align " & HorizontalMode.ToString & "/" & VerticalMode.ToString & " at " & Position.ToString & " alignment point " & AlignmentPoint.ToString
         End Function
     End Class
@@ -136,8 +136,8 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
         Friend Overrides Function Describe() As String
-            Dim Text As String = Name & " at " & Position.ToString & " rotation " & Host.Format(Rotation) &
-                " scale (" & Host.Format(ScaleFactors.X) & "," & Host.Format(ScaleFactors.Y) & "," & Host.Format(ScaleFactors.Z) & ")"
+            Dim Text As String = Name & " at " & Position.ToString & " rotation " & GeometryText.Number(Rotation) &
+                " scale (" & GeometryText.Number(ScaleFactors.X) & "," & GeometryText.Number(ScaleFactors.Y) & "," & GeometryText.Number(ScaleFactors.Z) & ")"
             For Each Attribute As AttributeReference In AttributeCollection.Items.Where(Function(A) Not A.IsErased)
                 Text &= " " & Attribute.Tag & "=""" & Attribute.TextString & """"
             Next

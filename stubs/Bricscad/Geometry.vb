@@ -208,7 +208,6 @@ Namespace Teigha.Geometry
     Public Structure Tolerance
         Public ReadOnly Property EqualPoint As Double
         Public ReadOnly Property EqualVector As Double
-        Public Shared ReadOnly Property [Global] As New Tolerance(0.0000000001, 0.0000000001)
         Public Sub New(EqualVector As Double, EqualPoint As Double)
             Me.EqualVector = EqualVector
             Me.EqualPoint = EqualPoint

@@ -27,7 +27,7 @@ Namespace Teigha.DatabaseServices
     Public Class BulgeVertexCollection
         Inherits List(Of BulgeVertex)
         Friend Function Describe() As String
-            Return String.Join(" ", Me.Select(Function(V) V.Vertex.ToString & If(V.Bulge = 0, "", " b=" & Host.Format(V.Bulge))))
+            Return String.Join(" ", Me.Select(Function(V) V.Vertex.ToString & If(V.Bulge = 0, "", " b=" & GeometryText.Number(V.Bulge))))
         End Function
     End Class
 
@@ -87,7 +87,7 @@ Namespace Teigha.DatabaseServices
             Return Copy
         End Function
         Friend Overrides Function Describe() As String
-            Return "pattern " & PatternName & " scale " & Host.Format(PatternScale) & " angle " & Host.Format(PatternAngle) & " " &
+            Return "pattern " & PatternName & " scale " & GeometryText.Number(PatternScale) & " angle " & GeometryText.Number(PatternAngle) & " " &
                 String.Join(" | ", pLoops.Select(Function(L) If(L.IsPolyline, L.Polyline.Describe(), L.Curves.Count & " edges")))
         End Function
     End Class
@@ -134,7 +134,7 @@ Namespace Teigha.DatabaseServices
             Return Copy
         End Function
         Friend Overrides Function Describe() As String
-            Return "pattern " & PatternName & " scale " & Host.Format(PatternScale) & " angle " & Host.Format(PatternAngle) & " " &
+            Return "pattern " & PatternName & " scale " & GeometryText.Number(PatternScale) & " angle " & GeometryText.Number(PatternAngle) & " " &
                 String.Join(" | ", pLoops.Select(Function(L) L.Describe()))
         End Function
     End Class

@@ -51,10 +51,6 @@ Namespace Bricscad
             Next
         End Sub
 
-        Friend Function Format(Value As Double) As String
-            Return Value.ToString("0.####", Globalization.CultureInfo.InvariantCulture)
-        End Function
-
     End Module
 
 End Namespace
