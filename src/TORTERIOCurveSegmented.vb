@@ -4,14 +4,17 @@ Namespace TORTERIOAcadConn
     Public Module TORTERIOCurveSegmented
 
         ''' <summary>
-        ''' The points of the curve from start to end. Polyline vertices (at whole parameters) are kept
-        ''' as they are; straight pieces give no more points, while arcs, circles, ellipses, splines and
-        ''' bulge segments are halved until no chord lies further than ChordTolerance from the curve.
+        ''' The points of the curve from start to end. Line ends and polyline vertices (at whole
+        ''' parameters) are kept as they are; straight pieces give no more points, while arcs,
+        ''' circles, ellipses, splines and bulge segments are halved until no chord lies further than
+        ''' ChordTolerance from the curve.
         ''' A point within Tolerance of the one before it is left out.
         ''' </summary>
         Public Function CurveToPoints_SegArcsOnly(Curve As Curve, ChordTolerance As Double, Tolerance As Double) As Point3dCollection
             Dim Params As New List(Of Double) From {Curve.StartParam}
-            If TypeOf Curve Is Polyline OrElse TypeOf Curve Is Polyline2d OrElse TypeOf Curve Is Polyline3d Then
+            If TypeOf Curve Is Line Then
+                Params.Add(Curve.EndParam)
+            ElseIf TypeOf Curve Is Polyline OrElse TypeOf Curve Is Polyline2d OrElse TypeOf Curve Is Polyline3d Then
                 For i As Integer = CInt(Curve.StartParam) + 1 To CInt(Curve.EndParam)
                     Params.Add(i)
                 Next

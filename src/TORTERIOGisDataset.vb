@@ -162,7 +162,7 @@ Partial Public Class TORTERIOGisDataset
                     Case GetType(DateTime)
                         tFieldDesc.FieldType = DbfFieldType.Date
                         tFieldDesc.FieldLength = 8
-                    Case GetType(Integer), GetType(Integer), GetType(Long)
+                    Case GetType(Short), GetType(Integer), GetType(Long)
                         tFieldDesc.FieldType = DbfFieldType.NumericSequence
                         tFieldDesc.FieldLength = 14
                     Case GetType(Double)

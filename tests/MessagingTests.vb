@@ -7,7 +7,7 @@ Public Class MessagingTests
     ''' </summary>
     <Fact>
     Public Sub Messages_ShownAfterTheStartID()
-        Dim Start As Long = TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
+        Dim Start As Long = TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.AllAndInfo)
         TORTERIOTools.TORTERIOMessaging.MessageAdd2("Unknown Exception", New InvalidOperationException("disk full"), TORTERIOTools.TORTERIOMessaging.MsgTypes.Attention)
         TORTERIOTools.TORTERIOMessaging.MessageAdd2("Evaluate fieldname from formula failed", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.DebugInfo)
         Dim DebugID As Long = TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.DebugInfo)

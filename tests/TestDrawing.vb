@@ -33,6 +33,13 @@ Public Module TestDrawing
         End Using
     End Function
 
+    ''' <summary>Whether Act adds a message.</summary>
+    Public Function Reports(Act As Action) As Boolean
+        Dim Before As Long = TORTERIOTools.TORTERIOMessaging.MessagesLastID
+        Act()
+        Return TORTERIOTools.TORTERIOMessaging.MessagesLastID > Before
+    End Function
+
     ''' <summary>A new empty folder for shapefiles.</summary>
     Public Function ScratchFolder() As String
         Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath, "torterio-" & Guid.NewGuid.ToString("N"))

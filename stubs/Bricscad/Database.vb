@@ -290,7 +290,7 @@ Namespace Teigha.DatabaseServices
             ByLayerLinetype = Linetypes.Add(New LinetypeTableRecord With {.Name = "ByLayer"})
             ByBlockLinetype = Linetypes.Add(New LinetypeTableRecord With {.Name = "ByBlock"})
             ContinuousLinetype = Linetypes.Add(New LinetypeTableRecord With {.Name = "Continuous", .Comments = "Solid line"})
-            Clayer = CType(LayerTableId.Obj, SymbolTable).Add(New LayerTableRecord With {.Name = "0", .LinetypeObjectId = ContinuousLinetype})
+            Clayer = CType(LayerTableId.Obj, SymbolTable).Add(New LayerTableRecord With {.Name = "0"})
             Textstyle = CType(TextStyleTableId.Obj, SymbolTable).Add(New TextStyleTableRecord With {.Name = "Standard"})
             CType(RegAppTableId.Obj, SymbolTable).Add(New RegAppTableRecord With {.Name = "ACAD"})
         End Sub

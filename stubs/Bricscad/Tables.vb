@@ -24,6 +24,8 @@ Namespace Teigha.DatabaseServices
         Public Function Add(Record As SymbolTableRecord) As ObjectId
             If Has(Record.Name) Then Throw New Teigha.Runtime.Exception("eDuplicateRecordName (" & Record.Name & ")")
             pRecords.Add(Record)
+            ' A layer without a linetype gets Continuous.
+            If TypeOf Record Is LayerTableRecord AndAlso CType(Record, LayerTableRecord).LinetypeObjectId.IsNull Then CType(Record, LayerTableRecord).LinetypeObjectId = pDatabase.ContinuousLinetype
             Return pDatabase.AddObject(Record)
         End Function
         Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
