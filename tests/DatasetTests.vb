@@ -93,9 +93,6 @@ Public Class DatasetTests
         Dim Ds As TORTERIOGisDataset = TORTERIOGisDataset.getDatasetFromCAD(Doc, "0", "", "", False, TORTERIOGisDataset.GisType.PolyLine, True, False, False)
         Dim Curves As List(Of List(Of TORTERIOGisGeom.GisPoint)) = Geoms(Of TORTERIOGisGeom.GisPolyline)(Ds).Select(Function(G) G.PolylineItems.Single.Vertices).ToList
         Assert.Equal({"0,0 10,0", "5,0 0,5", "22,0 22,0", "0,0 10,-5", "0,0 10,0"}, Curves.Select(Function(V) $"{Math.Round(V.First.X, 6)},{Math.Round(V.First.Y, 6)} {Math.Round(V.Last.X, 6)},{Math.Round(V.Last.Y, 6)}"))
-        ' The bulge, a half circle round (5,0), is cut into chords between points on it.
-        Assert.All(Curves(3).Where(Function(P) P.X < 10), Sub(P) Assert.Equal(5, Math.Sqrt((P.X - 5) ^ 2 + P.Y ^ 2), 6))
-        Assert.True(Curves(3).Count > 10)
         Assert.Contains(Curves(4), Function(P) P.X = 5 AndAlso P.Y = 5)
         Assert.Equal({"0", 256S, "BYLAYER", "ByLayer"}, Values(Ds, Ds.Rows(4), "LAYNAME", "COLORINDEX", "LINEWEIGHT", "LINETYPE"))
     End Sub

@@ -16,7 +16,7 @@ Namespace Teigha.DatabaseServices
 
     ''' <summary>
     ''' A curve runs from StartParam to EndParam; the distance along it is measured from StartParam.
-    ''' The base computes lengths numerically; lines, arcs, circles and polylines override it exactly.
+    ''' The base computes lengths numerically; lines override it exactly.
     ''' </summary>
     Public MustInherit Class Curve
         Inherits Entity
@@ -76,8 +76,6 @@ Namespace Teigha.DatabaseServices
         Private pStart As Point3d
         Private pEnd As Point3d
 
-        Public Sub New()
-        End Sub
         Public Sub New(StartPoint As Point3d, EndPoint As Point3d)
             pStart = StartPoint
             pEnd = EndPoint
@@ -219,12 +217,6 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function GetPointAtParameter(Value As Double) As Point3d
             Return New Point3d(Center.X + Radius * Math.Cos(Value), Center.Y + Radius * Math.Sin(Value), Center.Z)
         End Function
-        Public Overrides Function GetDistanceAtParameter(Value As Double) As Double
-            Return Radius * (Value - StartParam)
-        End Function
-        Public Overrides Function GetParameterAtDistance(Dist As Double) As Double
-            Return StartParam + Dist / Radius
-        End Function
     End Class
 
     ''' <summary>A closed curve; the parameter is the angle in XY, 0..2π.</summary>
@@ -254,12 +246,6 @@ Namespace Teigha.DatabaseServices
         End Property
         Public Overrides Function GetPointAtParameter(Value As Double) As Point3d
             Return New Point3d(Center.X + Radius * Math.Cos(Value), Center.Y + Radius * Math.Sin(Value), Center.Z)
-        End Function
-        Public Overrides Function GetDistanceAtParameter(Value As Double) As Double
-            Return Radius * Value
-        End Function
-        Public Overrides Function GetParameterAtDistance(Dist As Double) As Double
-            Return Dist / Radius
         End Function
         ''' <summary>The circle as two half circles: the points at parameters 0 and π, bulge 1 each.</summary>
         Friend Function BoundaryVertices() As BulgeVertexCollection
@@ -408,12 +394,6 @@ Namespace Teigha.DatabaseServices
             Dim H As Double() = D(pDegree)
             Return New Point3d(H(0) / H(3), H(1) / H(3), H(2) / H(3))
         End Function
-        Public Overrides Function GetDistanceAtParameter(Value As Double) As Double
-            Return If(pFitPath IsNot Nothing, pFitPath.DistanceAt(Value, False), MyBase.GetDistanceAtParameter(Value))
-        End Function
-        Public Overrides Function GetParameterAtDistance(Dist As Double) As Double
-            Return If(pFitPath IsNot Nothing, pFitPath.ParameterAt(Dist, False), MyBase.GetParameterAtDistance(Dist))
-        End Function
     End Class
 
     ''' <summary>
@@ -457,11 +437,6 @@ Namespace Teigha.DatabaseServices
             StartAngle = Math.Atan2(A.Y - Center.Y, A.X - Center.X)
             Return True
         End Function
-        Private Function SegmentLength(Index As Integer) As Double
-            Dim Center As Point2d, Radius, StartAngle, Sweep As Double
-            If GetArc(Index, Center, Radius, StartAngle, Sweep) Then Return Radius * Math.Abs(Sweep)
-            Return Points(Index).DistanceTo(Points((Index + 1) Mod Points.Count))
-        End Function
         ''' <summary>The segment holding the parameter (the last one for EndParam) and the fraction along it.</summary>
         Private Function Locate(Param As Double, Closed As Boolean, ByRef Fraction As Double) As Integer
             Dim Index As Integer = CInt(Math.Max(0, Math.Min(SegmentCount(Closed) - 1, Math.Floor(Param))))
@@ -479,25 +454,6 @@ Namespace Teigha.DatabaseServices
             If Not GetArc(Index, Center, Radius, StartAngle, Sweep) Then Return A + (B - A) * Fraction
             Dim Angle As Double = StartAngle + Fraction * Sweep
             Return New Point3d(Center.X + Radius * Math.Cos(Angle), Center.Y + Radius * Math.Sin(Angle), A.Z + (B.Z - A.Z) * Fraction)
-        End Function
-        Friend Function DistanceAt(Param As Double, Closed As Boolean) As Double
-            If SegmentCount(Closed) = 0 Then Return 0
-            Dim Fraction As Double
-            Dim Index As Integer = Locate(Param, Closed, Fraction)
-            Dim Dist As Double = Fraction * SegmentLength(Index)
-            For i As Integer = 0 To Index - 1
-                Dist += SegmentLength(i)
-            Next
-            Return Dist
-        End Function
-        Friend Function ParameterAt(Dist As Double, Closed As Boolean) As Double
-            Dim Count As Integer = SegmentCount(Closed)
-            For i As Integer = 0 To Count - 1
-                Dim Length As Double = SegmentLength(i)
-                If Dist <= Length OrElse i = Count - 1 Then Return i + If(Length > 0, Dist / Length, 0)
-                Dist -= Length
-            Next
-            Return 0
         End Function
 
         Friend Function BoundaryVertices() As BulgeVertexCollection
@@ -576,12 +532,6 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function GetPointAtParameter(Value As Double) As Point3d
             Return Path.PointAt(Value, Closed)
         End Function
-        Public Overrides Function GetDistanceAtParameter(Value As Double) As Double
-            Return Path.DistanceAt(Value, Closed)
-        End Function
-        Public Overrides Function GetParameterAtDistance(Dist As Double) As Double
-            Return Path.ParameterAt(Dist, Closed)
-        End Function
         Friend Function BoundaryVertices() As BulgeVertexCollection
             Return Path.BoundaryVertices
         End Function
@@ -619,12 +569,6 @@ Namespace Teigha.DatabaseServices
         End Property
         Public Overrides Function GetPointAtParameter(Value As Double) As Point3d
             Return Path.PointAt(Value, Closed)
-        End Function
-        Public Overrides Function GetDistanceAtParameter(Value As Double) As Double
-            Return Path.DistanceAt(Value, Closed)
-        End Function
-        Public Overrides Function GetParameterAtDistance(Dist As Double) As Double
-            Return Path.ParameterAt(Dist, Closed)
         End Function
         Friend Function BoundaryVertices() As BulgeVertexCollection
             Return Path.BoundaryVertices
@@ -672,12 +616,6 @@ Namespace Teigha.DatabaseServices
         End Property
         Public Overrides Function GetPointAtParameter(Value As Double) As Point3d
             Return Path.PointAt(Value, Closed)
-        End Function
-        Public Overrides Function GetDistanceAtParameter(Value As Double) As Double
-            Return Path.DistanceAt(Value, Closed)
-        End Function
-        Public Overrides Function GetParameterAtDistance(Dist As Double) As Double
-            Return Path.ParameterAt(Dist, Closed)
         End Function
     End Class
 
