@@ -285,11 +285,10 @@ Namespace Teigha.DatabaseServices
             If Not BuildDefaultDrawing Then Return
             Dim Blocks As SymbolTable = CType(BlockTableId.Obj, SymbolTable)
             Blocks.Add(New BlockTableRecord With {.Name = BlockTableRecord.ModelSpace})
-            Blocks.Add(New BlockTableRecord With {.Name = BlockTableRecord.PaperSpace})
             Dim Linetypes As SymbolTable = CType(LinetypeTableId.Obj, SymbolTable)
             ByLayerLinetype = Linetypes.Add(New LinetypeTableRecord With {.Name = "ByLayer"})
             ByBlockLinetype = Linetypes.Add(New LinetypeTableRecord With {.Name = "ByBlock"})
-            ContinuousLinetype = Linetypes.Add(New LinetypeTableRecord With {.Name = "Continuous", .Comments = "Solid line"})
+            ContinuousLinetype = Linetypes.Add(New LinetypeTableRecord With {.Name = "Continuous"})
             Clayer = CType(LayerTableId.Obj, SymbolTable).Add(New LayerTableRecord With {.Name = "0"})
             Textstyle = CType(TextStyleTableId.Obj, SymbolTable).Add(New TextStyleTableRecord With {.Name = "Standard"})
             CType(RegAppTableId.Obj, SymbolTable).Add(New RegAppTableRecord With {.Name = "ACAD"})
@@ -305,20 +304,15 @@ Namespace Teigha.DatabaseServices
         End Function
 
         ''' <summary>
-        ''' Adds the linetype Name from an AutoCAD .LIN file: a header line "*NAME,description"
-        ''' followed by a line "A,dash,gap,...". Throws when the file does not define it.
+        ''' Adds the linetype Name, as an AutoCAD .LIN file defines it in a header line
+        ''' "*NAME,description" (its pattern is not kept: nothing is drawn). Throws when the file does
+        ''' not define it.
         ''' </summary>
         Public Sub LoadLineTypeFile(Name As String, FileName As String)
-            Dim Lines As String() = System.IO.File.ReadAllLines(FileName)
-            For i As Integer = 0 To Lines.Length - 2
-                Dim Header As String() = Lines(i).Trim.Split(","c)
-                If Header(0).StartsWith("*") AndAlso String.Equals(Header(0).Substring(1).Trim, Name, StringComparison.OrdinalIgnoreCase) Then
-                    Dim Record As New LinetypeTableRecord With {.Name = Header(0).Substring(1).Trim, .Comments = If(Header.Length > 1, Header(1).Trim, "")}
-                    For Each Item As String In Lines(i + 1).Split(","c).Skip(1)
-                        ' Shape and text elements in [...] have no length of their own here.
-                        If Not Item.Trim.StartsWith("[") Then Record.Dashes.Add(Val(Item))
-                    Next
-                    CType(LinetypeTableId.Obj, SymbolTable).Add(Record)
+            For Each Line As String In System.IO.File.ReadAllLines(FileName)
+                Dim Header As String = Line.Split(","c)(0).Trim
+                If Header.StartsWith("*") AndAlso String.Equals(Header.Substring(1).Trim, Name, StringComparison.OrdinalIgnoreCase) Then
+                    CType(LinetypeTableId.Obj, SymbolTable).Add(New LinetypeTableRecord With {.Name = Header.Substring(1).Trim})
                     Return
                 End If
             Next

@@ -51,7 +51,6 @@ Namespace Teigha.DatabaseServices
         Inherits SymbolTableRecord
         Implements IEnumerable(Of ObjectId)
         Public Const ModelSpace As String = "*Model_Space"
-        Public Const PaperSpace As String = "*Paper_Space"
         Private ReadOnly pEntities As New List(Of Entity)
         Friend Overrides ReadOnly Property DxfName As String = "BLOCK_RECORD"
 
@@ -61,11 +60,6 @@ Namespace Teigha.DatabaseServices
             If Ent.LinetypeId.IsNull Then Ent.LinetypeId = pDatabase.ByLayerLinetype
             Return pDatabase.AddObject(Ent)
         End Function
-        Public ReadOnly Property HasAttributeDefinitions As Boolean
-            Get
-                Return pEntities.Any(Function(E) TypeOf E Is AttributeDefinition AndAlso Not E.IsErased)
-            End Get
-        End Property
         Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
             Return pEntities.Where(Function(E) Not E.IsErased).Select(Function(E) E.ObjectId).GetEnumerator
         End Function
@@ -92,12 +86,9 @@ Namespace Teigha.DatabaseServices
         Friend Overrides ReadOnly Property DxfName As String = "LTYPE_TABLE"
     End Class
 
-    ''' <summary>A linetype with its description and the lengths of its dashes and gaps.</summary>
     Public Class LinetypeTableRecord
         Inherits SymbolTableRecord
         Friend Overrides ReadOnly Property DxfName As String = "LTYPE"
-        Public Property Comments As String = ""
-        Friend ReadOnly Dashes As New List(Of Double)
     End Class
 
     Public Class TextStyleTable
