@@ -200,10 +200,11 @@ Public Class DatasetTests
         Assert.True(Ds.addField("NAME", GetType(String), 300))
         Assert.True(Reports(Sub() Assert.False(Ds.addField("NAME", GetType(Integer), 5))))
         Ds.addField("NR", GetType(Integer), -1)
+        Ds.setFieldVal(Ds.addRecord(New TORTERIOGisGeom.GisPoint(0, 0)), "COUNT", 7S)
         Ds.addField("VALUE", GetType(Double), -1)
         Ds.addField("AREA", GetType(Double), 12, 3)
         Dim Fields As IEnumerable(Of TORTERIOGisDataset.GisDataField) = Ds.getFields.Where(Function(F) Not F.FieldName.StartsWith("TORTERIO"))
-        Assert.Equal({"NAME 254 -1", "NR 14 -1", "VALUE 28 8", "AREA 12 3"}, Fields.Select(Function(F) F.FieldName & " " & F.FieldLength & " " & F.FieldDecLength))
+        Assert.Equal({"NAME 254 -1", "NR 14 -1", "COUNT 14 -1", "VALUE 28 8", "AREA 12 3"}, Fields.Select(Function(F) F.FieldName & " " & F.FieldLength & " " & F.FieldDecLength))
     End Sub
 
 End Class
