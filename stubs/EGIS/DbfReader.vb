@@ -3,15 +3,15 @@ Namespace EGIS.ShapeFileLib
 
     ''' <summary>Field descriptions of a dbf file.</summary>
     Public Class DbfRecordHeader
-        Private ReadOnly _fields As DbfFieldDesc()
+        Private ReadOnly pFields As DbfFieldDesc()
 
         Friend Sub New(fields As DbfFieldDesc())
-            _fields = fields
+            pFields = fields
         End Sub
 
         ''' <summary>The fields in file order.</summary>
         Public Function GetFieldDescriptions() As DbfFieldDesc()
-            Return CType(_fields.Clone(), DbfFieldDesc())
+            Return CType(pFields.Clone(), DbfFieldDesc())
         End Function
     End Class
 
@@ -19,16 +19,16 @@ Namespace EGIS.ShapeFileLib
     Public Class DbfReader
         Implements IDisposable
 
-        Private ReadOnly _header As DbfRecordHeader
-        Private ReadOnly _records As New List(Of String())
+        Private ReadOnly pHeader As DbfRecordHeader
+        Private ReadOnly pRecords As New List(Of String())
 
         ''' <summary>Reads the .dbf file at path.</summary>
         Public Sub New(path As String)
             Using reader As New Esri.Dbf.DbfReader(path, Nothing)
-                _header = New DbfRecordHeader(reader.Fields.Select(AddressOf ToDesc).ToArray())
+                pHeader = New DbfRecordHeader(reader.Fields.Select(AddressOf ToDesc).ToArray())
                 Dim deleted As Boolean
                 While reader.Read(deleted)
-                    _records.Add(reader.Fields.Select(AddressOf ToText).ToArray())
+                    pRecords.Add(reader.Fields.Select(AddressOf ToText).ToArray())
                 End While
             End Using
         End Sub
@@ -36,23 +36,23 @@ Namespace EGIS.ShapeFileLib
         ''' <summary>Field descriptions.</summary>
         Public ReadOnly Property DbfRecordHeader As DbfRecordHeader
             Get
-                Return _header
+                Return pHeader
             End Get
         End Property
 
         ''' <summary>The field names in file order.</summary>
         Public Function GetFieldNames() As String()
-            Return _header.GetFieldDescriptions().Select(Function(d) d.FieldName).ToArray()
+            Return pHeader.GetFieldDescriptions().Select(Function(d) d.FieldName).ToArray()
         End Function
 
         ''' <summary>The values of a record as trimmed text.</summary>
         Public Function GetFields(index As Integer) As String()
-            Return _records(index)
+            Return pRecords(index)
         End Function
 
         ''' <summary>Releases the records (the file itself is not kept open).</summary>
         Public Sub Close()
-            _records.Clear()
+            pRecords.Clear()
         End Sub
 
         ''' <summary>Same as Close.</summary>

@@ -5,8 +5,8 @@ Namespace EGIS.ShapeFileLib
     Public Class ShapeFile
         Implements IDisposable
 
-        Private ReadOnly _records As New List(Of Coordinate()())
-        Private _shapeType As ShapeType
+        Private ReadOnly pRecords As New List(Of Coordinate()())
+        Private pShapeType As ShapeType
 
         ''' <summary>Kept for compatibility; files are always read into memory.</summary>
         Public Shared Property MapFilesInMemory As Boolean
@@ -18,12 +18,12 @@ Namespace EGIS.ShapeFileLib
         ''' <summary>Reads all records of the .shp file at path.</summary>
         Public Sub New(path As String)
             Dim bytes = File.ReadAllBytes(path)
-            _shapeType = CType(BitConverter.ToInt32(bytes, 32), ShapeType)
+            pShapeType = CType(BitConverter.ToInt32(bytes, 32), ShapeType)
             ' Polygons are read as polylines so rings keep their stored order and orientation.
-            If IsPolygon(_shapeType) Then SetShapeType(bytes, True, _shapeType - 2)
+            If IsPolygon(pShapeType) Then SetShapeType(bytes, True, pShapeType - 2)
             Using reader = Esri.Shp.Shp.OpenRead(New MemoryStream(bytes), New Esri.Shapefiles.Readers.ShapefileReaderOptions())
                 While reader.Read()
-                    _records.Add(GetParts(reader.Geometry))
+                    pRecords.Add(GetParts(reader.Geometry))
                 End While
             End Using
         End Sub
@@ -31,14 +31,14 @@ Namespace EGIS.ShapeFileLib
         ''' <summary>Shape type of the file.</summary>
         Public ReadOnly Property ShapeType As ShapeType
             Get
-                Return _shapeType
+                Return pShapeType
             End Get
         End Property
 
         ''' <summary>Number of records.</summary>
         Public ReadOnly Property RecordCount As Integer
             Get
-                Return _records.Count
+                Return pRecords.Count
             End Get
         End Property
 
@@ -64,7 +64,7 @@ Namespace EGIS.ShapeFileLib
 
         ''' <summary>Releases the records (the file itself is not kept open).</summary>
         Public Sub Close()
-            _records.Clear()
+            pRecords.Clear()
         End Sub
 
         ''' <summary>Same as Close.</summary>
@@ -73,7 +73,7 @@ Namespace EGIS.ShapeFileLib
         End Sub
 
         Private Function GetPartValues(Of T)(index As Integer, convert As Func(Of Coordinate, T)) As ReadOnlyCollection(Of T())
-            Return Array.AsReadOnly(_records(index).Select(Function(part) part.Select(convert).ToArray()).ToArray())
+            Return Array.AsReadOnly(pRecords(index).Select(Function(part) part.Select(convert).ToArray()).ToArray())
         End Function
 
         Private Shared Function GetParts(geometry As Geometry) As Coordinate()()

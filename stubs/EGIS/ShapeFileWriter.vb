@@ -5,9 +5,9 @@ Namespace EGIS.ShapeFileLib
     Public Class ShapeFileWriter
         Implements IDisposable
 
-        Private _path As String
-        Private _shapeType As ShapeType
-        Private _writer As Esri.Shapefiles.Writers.ShapefileWriter
+        Private pPath As String
+        Private pShapeType As ShapeType
+        Private pWriter As Esri.Shapefiles.Writers.ShapefileWriter
 
         Private Sub New()
         End Sub
@@ -17,8 +17,8 @@ Namespace EGIS.ShapeFileLib
             ' Polygons are written as polylines (no re-orienting) and relabelled in Close.
             Dim code = If(ShapeFile.IsPolygon(shapeType), shapeType - 2, shapeType)
             Dim options As New Esri.Shapefiles.Writers.ShapefileWriterOptions(CType(code, Esri.ShapeType), fields.Select(AddressOf ToField).ToArray())
-            Dim result As New ShapeFileWriter With {._path = Path.Combine(folder, name & ".shp"), ._shapeType = shapeType}
-            result._writer = Esri.Shapefile.OpenWrite(result._path, options)
+            Dim result As New ShapeFileWriter With {.pPath = Path.Combine(folder, name & ".shp"), .pShapeType = shapeType}
+            result.pWriter = Esri.Shapefile.OpenWrite(result.pPath, options)
             Return result
         End Function
 
@@ -30,27 +30,27 @@ Namespace EGIS.ShapeFileLib
         ''' <summary>Adds a record made of the given parts (PolyLine parts, Polygon rings as given, MultiPoint points).</summary>
         Public Sub AddRecord(parts As ReadOnlyCollection(Of PointD()), values As String())
             Dim coordinates = parts.Select(Function(part) part.Select(Function(p) New CoordinateZM(p.X, p.Y, 0, 0)).ToArray()).ToArray()
-            Select Case _shapeType Mod 10
-                Case 1 : _writer.Geometry = New Point(coordinates(0)(0))
-                Case 8 : _writer.Geometry = New MultiPoint(coordinates.SelectMany(Function(c) c).Select(Function(c) New Point(c)).ToArray())
-                Case Else : _writer.Geometry = New MultiLineString(coordinates.Select(Function(c) New LineString(c)).ToArray())
+            Select Case pShapeType Mod 10
+                Case 1 : pWriter.Geometry = New Point(coordinates(0)(0))
+                Case 8 : pWriter.Geometry = New MultiPoint(coordinates.SelectMany(Function(c) c).Select(Function(c) New Point(c)).ToArray())
+                Case Else : pWriter.Geometry = New MultiLineString(coordinates.Select(Function(c) New LineString(c)).ToArray())
             End Select
-            For k = 0 To _writer.Fields.Count - 1
-                SetValue(_writer.Fields(k), values(k))
+            For k = 0 To pWriter.Fields.Count - 1
+                SetValue(pWriter.Fields(k), values(k))
             Next
-            _writer.Write()
+            pWriter.Write()
         End Sub
 
         ''' <summary>Finishes the files and releases them.</summary>
         Public Sub Close()
-            If _writer Is Nothing Then Return
-            _writer.Dispose()
-            _writer = Nothing
-            If Not ShapeFile.IsPolygon(_shapeType) Then Return
+            If pWriter Is Nothing Then Return
+            pWriter.Dispose()
+            pWriter = Nothing
+            If Not ShapeFile.IsPolygon(pShapeType) Then Return
             For Each ext In {".shp", ".shx"}
-                Dim file = Path.ChangeExtension(_path, ext)
+                Dim file = Path.ChangeExtension(pPath, ext)
                 Dim bytes = IO.File.ReadAllBytes(file)
-                ShapeFile.SetShapeType(bytes, ext = ".shp", _shapeType)
+                ShapeFile.SetShapeType(bytes, ext = ".shp", pShapeType)
                 IO.File.WriteAllBytes(file, bytes)
             Next
         End Sub
