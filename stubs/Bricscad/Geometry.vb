@@ -336,14 +336,12 @@ Namespace Teigha.Geometry
     Public Class NurbCurve2dData
         Public ReadOnly Property Degree As Integer
         Public ReadOnly Property Rational As Boolean
-        Public ReadOnly Property Periodic As Boolean
         Public ReadOnly Property ControlPoints As Point2dCollection
         Public ReadOnly Property Knots As KnotCollection
         Public ReadOnly Property Weights As DoubleCollection
-        Friend Sub New(Degree As Integer, Rational As Boolean, Periodic As Boolean, ControlPoints As Point2dCollection, Knots As KnotCollection, Weights As DoubleCollection)
+        Friend Sub New(Degree As Integer, Rational As Boolean, ControlPoints As Point2dCollection, Knots As KnotCollection, Weights As DoubleCollection)
             Me.Degree = Degree
             Me.Rational = Rational
-            Me.Periodic = Periodic
             Me.ControlPoints = ControlPoints
             Me.Knots = Knots
             Me.Weights = Weights
@@ -388,7 +386,7 @@ Namespace Teigha.Geometry
         ''' <summary>The control points, knots and weights as given (empty for a fit-point curve).</summary>
         Public ReadOnly Property DefinitionData As NurbCurve2dData
             Get
-                Return New NurbCurve2dData(pDegree, pWeights.Count > 0, pPeriodic, pControlPoints, pKnots, pWeights)
+                Return New NurbCurve2dData(pDegree, pWeights.Count > 0, pControlPoints, pKnots, pWeights)
             End Get
         End Property
         ''' <summary>Period is the knot span the curve runs over, Knots(Degree) to Knots(Count-1-Degree).</summary>
