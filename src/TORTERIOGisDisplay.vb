@@ -947,9 +947,9 @@ Public Class TORTERIOGisDisplay
                         PT = New Point3d(GisEnt.X, GisEnt.Y, 0.0)
                     End If
 
-                    If Me.BlockUse AndAlso Not String.IsNullOrEmpty(Me.BlockName) Then
+                    Dim CoordBlockName As String = If(Me.BlockUse AndAlso Not String.IsNullOrEmpty(Me.BlockName), Me.getString(Me.BlockName, Row), "")
+                    If Not String.IsNullOrEmpty(CoordBlockName) Then
 
-                        Dim CoordBlockName As String = Me.getString(Me.BlockName, Row)
                         ' A definition already in the drawing is used as it is; the file is read
                         ' only when the drawing lacks it.
                         Dim BlkDefTblR As BlockTableRecord = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getBlockDef(TrAct, AcadDocDB, CoordBlockName, OpenMode.ForRead)

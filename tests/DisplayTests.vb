@@ -241,6 +241,18 @@ Public Class DisplayTests
         Assert.Equal({"PNUM=P17", "H=", "NOTE=-", "PNUM=99", "H=7", "NOTE=-"}, Values)
     End Sub
 
+    ''' <summary>A generic record whose block name is empty gets its text, no block and no message.</summary>
+    <Fact>
+    Public Sub Rules_GenericWithoutBlockName()
+        Dim Dataset As TORTERIOGisDataset = Points("G", {"LAYNAME", "TEXT", "BLOCKNAME"}, New Object() {"TXT", "A1", ""})
+        Dim Doc As Bricscad.ApplicationServices.Document = NewDocument()
+        Dim Before As Long = TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
+        Assert.True(Dataset.drawObjects(Doc, SolvaRia.getGenericDispProps))
+        Assert.Equal("A1", Drawn(Doc).OfType(Of DBText).Single.TextString)
+        Assert.Empty(Drawn(Doc).OfType(Of BlockReference))
+        Assert.Equal(Before, TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.All))
+    End Sub
+
     ''' <summary>A polyline with Z becomes a 3D polyline, one entity per part; a 2D one a lightweight polyline.</summary>
     <Fact>
     Public Sub DrawObjects_Polylines2dAnd3d()

@@ -112,6 +112,19 @@ Public Class ShapefileTests
         Assert.False(IO.File.Exists(FileName))
     End Sub
 
+    ''' <summary>Datasets without attribute fields keep all their records and points.</summary>
+    <Fact>
+    Public Sub Save_WithoutFields_RecordsAndGeometryKept()
+        Dim Ds As New TORTERIOGisDataset("BARE", TORTERIOGisDataset.GisType.Point, XY)
+        Ds.addRecord(New TORTERIOGisGeom.GisPoint(1, 2))
+        Ds.addRecord(New TORTERIOGisGeom.GisPoint(3, 4))
+        Dim Read As TORTERIOGisDataset = SaveAndRead(Ds)
+        Assert.Equal({"1,2", "3,4"}, Read.Rows.Cast(Of DataRow).Select(Function(R) CType(Read.getGeom(R), TORTERIOGisGeom.GisPoint)).Select(Function(P) P.X & "," & P.Y))
+        Dim Multi As New TORTERIOGisDataset("BAREMULTI", TORTERIOGisDataset.GisType.PointArr, XY)
+        Multi.addRecord(New TORTERIOGisGeom.GisPointArr(Pts(1, 2, 3, 4)))
+        Assert.Equal({"1,2 3,4"}, Rings(SaveAndRead(Multi)))
+    End Sub
+
     <Fact>
     Public Sub Save_LongColumnNames_CutToDistinctTenCharacters()
         Dim Ds As TORTERIOGisDataset = PointSet("PNT")

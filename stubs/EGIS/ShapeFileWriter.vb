@@ -35,7 +35,7 @@ Namespace EGIS.ShapeFileLib
                 Case 8 : pWriter.Geometry = New MultiPoint(coordinates.SelectMany(Function(c) c).Select(Function(c) New Point(c)).ToArray())
                 Case Else : pWriter.Geometry = New MultiLineString(coordinates.Select(Function(c) New LineString(c)).ToArray())
             End Select
-            For k = 0 To pWriter.Fields.Count - 1
+            For k = 0 To values.Length - 1
                 SetValue(pWriter.Fields(k), values(k))
             Next
             pWriter.Write()
