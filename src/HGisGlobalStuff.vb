@@ -248,7 +248,7 @@ Public Module TORTERIOGisGlobals
     Public PI As Double = Math.PI
     Public PINeg As Double = Math.PI * -1.0
     Public PI2 As Double = Math.PI * 2
-    Public PI3 As Double = Math.PI * 33.0
+    Public PI3 As Double = Math.PI * 3.0
     Public PI2Neg As Double = Math.PI * -2
     Public PIH As Double = Math.PI / 2.0
 End Module

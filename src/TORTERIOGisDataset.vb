@@ -241,7 +241,7 @@ Partial Public Class TORTERIOGisDataset
                         Case DbfFieldType.CharacterStrings
                             tValExtern = tVal.ToString
                         Case DbfFieldType.Date
-                            tValExtern = DateTime.Parse(tVal.ToString).ToString
+                            tValExtern = DateTime.Parse(tVal.ToString).ToString("yyyyMMdd")
                         Case DbfFieldType.FloatingPoint
                             ' Numbers are written with a dot because DBF numeric fields use it as
                             ' decimal separator. ToString under a comma culture gives e.g. "12,5",
@@ -762,8 +762,8 @@ Partial Public Class TORTERIOGisDataset
                 tShpWriter = EGIS.ShapeFileLib.ShapeFileWriter.CreateWriter(IO.Path.GetDirectoryName(FileName), IO.Path.GetFileNameWithoutExtension(FileName), getShpTypeExternal, tFieldDescs)
                 '--> Write Datasets
                 For Each tRow As DataRow In pDataTable.Rows
-                    ' A row whose geometry or values fail is left out of the file, and the loop
-                    ' goes on.
+                    ' A row whose geometry or values fail is left out of the file and reported, the
+                    ' loop goes on, and the save returns False.
                     Try
                         '-> Geom as Extern Struc
                         Dim tGeom As TORTERIOGisGeom.GisGeomBase = CType(tRow("TORTERIOGeomOBJ"), TORTERIOGisGeom.GisGeomBase)
@@ -778,6 +778,8 @@ Partial Public Class TORTERIOGisDataset
                             tShpWriter.AddRecord(tGeom.getGeomAsExternalStructure2, tValExtern)
                         End If
                     Catch ex As Exception
+                        TORTERIOMessaging.MessageAdd2("Error writing record", ex)
+                        tSuccess = False
                     End Try
                 Next
                 '->write projetion data
@@ -821,7 +823,7 @@ Partial Public Class TORTERIOGisDataset
             'Gis: SF_GK3_EXa.prj
             Dim tPrjString As String = PrjFileContent.Replace(vbCr, "").Replace(vbLf, "") & vbCrLf
             Try
-                My.Computer.FileSystem.WriteAllText(tPrjFull, PrjFileContent, False, System.Text.Encoding.UTF8)
+                My.Computer.FileSystem.WriteAllText(tPrjFull, tPrjString, False, System.Text.Encoding.UTF8)
             Catch ex As Exception
                 TORTERIOMessaging.MessageAdd2("Error writing PRJ-File ('" & tPrjFull & "')", ex)
             End Try
@@ -958,7 +960,7 @@ Partial Public Class TORTERIOGisDataset
                         tCol.ColumnName = tNameNew
                         Exit For
                     Else
-                        If i = ColnameChars.Length Then
+                        If i = tEndChars.Length - 1 Then
                             TORTERIOMessaging.MessageAdd2("Fieldname too long (" & tCol.ColumnName & ")")
                             Exit For
                         End If
@@ -1008,9 +1010,12 @@ Partial Public Class TORTERIOGisDataset
                     Dim tGeom As TORTERIOGisGeom.GisGeomBase = CType(tRow.Item("TORTERIOGeomOBJ"), TORTERIOGisGeom.GisGeomBase)
                     Dim tDrawResult As ObjectId() = tGeom.drawGeom(tTrAct, tBlTable, DisplayProps, tRow, createEEDfromRowData)
                     ' Appends this row's IDs at the end. For example, 3 existing and 2 new IDs
-                    ' give upper bound 4, and the copy starts at index 3.
-                    ReDim Preserve tObjIDs(tDrawResult.Length + tObjIDs.Length - 1)
-                    tDrawResult.CopyTo(tObjIDs, tObjIDs.Length - tDrawResult.Length)
+                    ' give upper bound 4, and the copy starts at index 3. A row that failed to
+                    ' draw (Nothing, already reported) adds none.
+                    If tDrawResult IsNot Nothing Then
+                        ReDim Preserve tObjIDs(tDrawResult.Length + tObjIDs.Length - 1)
+                        tDrawResult.CopyTo(tObjIDs, tObjIDs.Length - tDrawResult.Length)
+                    End If
                 Next
 
                 ' There is a single commit after all rows. An exception in any row disposes the
@@ -1204,9 +1209,11 @@ Partial Public Class TORTERIOGisDataset
         Else
             Try
                 '-> create necessary fieldstructure
-                For Each tCol As DataColumn In AttributiveData.Table.Columns
-                    If Not pDataTable.Columns.Contains(tCol.ColumnName) Then pDataTable.Columns.Add(New DataColumn(tCol.ColumnName, tCol.DataType))
-                Next
+                If AttributiveData IsNot Nothing Then
+                    For Each tCol As DataColumn In AttributiveData.Table.Columns
+                        If Not pDataTable.Columns.Contains(tCol.ColumnName) Then pDataTable.Columns.Add(New DataColumn(tCol.ColumnName, tCol.DataType))
+                    Next
+                End If
                 '--> new Row
                 Dim tNewRow As DataRow = pDataTable.NewRow
                 tNewRow("TORTERIOGeomOBJ") = CType(GeomObj, TORTERIOGisGeom.GisGeomBase)
@@ -1623,7 +1630,8 @@ Partial Public Class TORTERIOGisDataset
                         ' "YES", "T" (a DBF logical) and "True" give True, and "N" gives False.
                         Row.Item(Fieldname) = ((NewValue.ToString = "1") OrElse (NewValue.ToString = "-1") OrElse Left(NewValue.ToString, 1) = "Y" OrElse Left(NewValue.ToString, 1) = "T")
                     Case GetType(DateTime)
-
+                        ' DBF dates come as yyyyMMdd; an empty one leaves the field empty.
+                        If NewValue.ToString <> "" Then Row.Item(Fieldname) = DateTime.ParseExact(NewValue.ToString, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
                     Case GetType(Short)
                         Row.Item(Fieldname) = Short.Parse(NewValue.ToString)
                     Case GetType(Long)
@@ -1646,7 +1654,7 @@ Partial Public Class TORTERIOGisDataset
                 End Select
             End If
         Catch ex As Exception
-            TORTERIOMessaging.MessageAdd2("Error writing value to field(" & Fieldname & " / " & NewValue.ToString & ")")
+            TORTERIOMessaging.MessageAdd2("Error writing value to field(" & Fieldname & " / " & Convert.ToString(NewValue) & ")")
             tVal = False
         End Try
         Return tVal

@@ -778,14 +778,14 @@ Public Class TORTERIOGisDisplay
                 '<<IHK_id>>
                 'evaluated in row-context
 
-                Do While str2eval.Contains("<<") AndAlso str2eval.Contains(">>")
+                Do While str2eval.Contains("<<") AndAlso str2eval.IndexOf(">>", str2eval.IndexOf("<<")) >= 0
 
                     ' This is the 1-based start of the field spec for Mid: the zero-based index of
                     ' "<<", plus 2 for the marker, plus 1. For "A<<NAME>>B" that is 1 + 2 + 1 = 4.
                     Dim indFelgKennzStart As Integer = str2eval.IndexOf("<<") + "<<".Length + 1
-                    ' This is the 1-based position of the first ">", so end minus start is the
-                    ' spec length: 8 - 4 = 4 gives "NAME".
-                    Dim indFelgKennzEnd As Integer = str2eval.IndexOf(">>") + 1
+                    ' This is the 1-based position of the first ">" behind the "<<", so end minus
+                    ' start is the spec length: 8 - 4 = 4 gives "NAME".
+                    Dim indFelgKennzEnd As Integer = str2eval.IndexOf(">>", str2eval.IndexOf("<<")) + 1
 
                     Dim FelgKennz As String = Mid(str2eval, indFelgKennzStart, indFelgKennzEnd - indFelgKennzStart).Trim    '<<felgkennz>>    '<<IHK|'-TEXT'|2>>
 
@@ -845,9 +845,9 @@ Public Class TORTERIOGisDisplay
 
                     End If
 
-                    ' Replace swaps every copy of the same marker at once. The loop ends when no
-                    ' "<<" and ">>" pair is left.
-                    str2eval = Replace(str2eval, "<<" & FelgKennz & ">>", evalStr)
+                    ' Replace swaps every copy of the same marker, as it stands with any spaces, at
+                    ' once. The loop ends when no "<<" with a ">>" behind it is left.
+                    str2eval = Replace(str2eval, Mid(str2eval, indFelgKennzStart - 2, indFelgKennzEnd - indFelgKennzStart + 4), evalStr)
 
                 Loop
 
@@ -1292,7 +1292,7 @@ Public Class TORTERIOGisDisplay
                         TrAct.AddNewlyCreatedDBObject(newMPolygonID, True)
                         setFillProperties(TrAct, ModSP.Database, newMPolygonID, Row)
 
-                        ReDim Preserve PolygonIDs(PolygonIDs.Length)
+                        ReDim Preserve PolygonIDs(If(PolygonIDs Is Nothing, 0, PolygonIDs.Length))
                         PolygonIDs(PolygonIDs.GetUpperBound(0)) = newMPolygonID.ObjectId
 
                     Catch ex As Exception
@@ -1484,7 +1484,7 @@ Public Class TORTERIOGisDisplay
             ' the returned ids.
             If createEEDfromRowData Then
 
-                If retval.GetUpperBound(0) >= 0 Then
+                If retval IsNot Nothing AndAlso retval.GetUpperBound(0) >= 0 Then
 
                     For Each objid As ObjectId In retval
 

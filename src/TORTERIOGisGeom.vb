@@ -347,7 +347,7 @@ Public Class TORTERIOGisGeom
         End Sub
 
         Public Sub New(ByVal PolylineArr As List(Of GisPolylineItem), ByVal M As Double)
-            MyBase.New(True, False)
+            MyBase.New(False, True)
             pPolylines = PolylineArr
             Me.pM = M
             Me.HasM = True
@@ -461,28 +461,28 @@ Public Class TORTERIOGisGeom
             ' item stays empty without an exception.
             If VertexColl IsNot Nothing AndAlso VertexColl.Count > 2 Then
                 ' Temporary polyline outside the database, disposed after use.
-                Dim PlSeg As New Teigha.DatabaseServices.Polyline
-                Dim PlSeg_Last As Teigha.DatabaseServices.BulgeVertex = Nothing
-                Dim i As Integer = 0
-                For Each V As BulgeVertex In VertexColl
-                    PlSeg.AddVertexAt(i, V.Vertex, CDbl(V.Bulge), 0, 0)
-                    i += 1
-                Next
-                If isClosed Then PlSeg.Closed = True
-                If PlSeg.GetDistanceAtParameter(PlSeg.EndParam) > TORTERIOGisGlobals.Tolerance Then
-                    Dim CurvePnts As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(CType(PlSeg, Curve), TORTERIOGisGlobals.ToleranceCurveSegChord, TORTERIOGisGlobals.Tolerance)
-                    If CurvePnts IsNot Nothing AndAlso CurvePnts.Count > 1 Then
-                        For Each Pnt As Point3d In CurvePnts
-                            pPolylineItem.Add(New GisPoint(Pnt))
-                        Next
-                        If isClosed AndAlso CurvePnts(0).DistanceTo(CurvePnts(CurvePnts.Count - 1)) > TORTERIOGisGlobals.Tolerance Then
-                            pPolylineItem.Add(New GisPoint(CurvePnts(0)))
+                Using PlSeg As New Teigha.DatabaseServices.Polyline
+                    Dim PlSeg_Last As Teigha.DatabaseServices.BulgeVertex = Nothing
+                    Dim i As Integer = 0
+                    For Each V As BulgeVertex In VertexColl
+                        PlSeg.AddVertexAt(i, V.Vertex, CDbl(V.Bulge), 0, 0)
+                        i += 1
+                    Next
+                    If isClosed Then PlSeg.Closed = True
+                    If PlSeg.GetDistanceAtParameter(PlSeg.EndParam) > TORTERIOGisGlobals.Tolerance Then
+                        Dim CurvePnts As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(CType(PlSeg, Curve), TORTERIOGisGlobals.ToleranceCurveSegChord, TORTERIOGisGlobals.Tolerance)
+                        If CurvePnts IsNot Nothing AndAlso CurvePnts.Count > 1 Then
+                            For Each Pnt As Point3d In CurvePnts
+                                pPolylineItem.Add(New GisPoint(Pnt))
+                            Next
+                            If isClosed AndAlso CurvePnts(0).DistanceTo(CurvePnts(CurvePnts.Count - 1)) > TORTERIOGisGlobals.Tolerance Then
+                                pPolylineItem.Add(New GisPoint(CurvePnts(0)))
+                            End If
                         End If
+                    Else
+                        Throw New Exception("Error: Curve with length=0")
                     End If
-                Else
-                    Throw New Exception("Error: Curve with length=0")
-                End If
-                PlSeg.Dispose()
+                End Using
             Else
                 Throw New Exception("Error: Number of points less than 3, which is the minimum for polygons")
             End If
@@ -780,8 +780,8 @@ Public Class TORTERIOGisGeom
 
         Public Sub New(ByRef Ent As Entity)
             MyBase.New(False, False)
-            ' Any other entity type leaves the outline and island lists Nothing, and members that
-            ' iterate them then fail.
+            ' Any other entity type, and a hatch that cannot be converted (reported), leaves the
+            ' outline and island lists Nothing, and members that iterate them then fail.
             If TypeOf Ent Is MPolygon Then
                 convertFromMPoly(CType(Ent, MPolygon))
             ElseIf TypeOf Ent Is Hatch Then
@@ -1029,7 +1029,7 @@ Public Class TORTERIOGisGeom
 
         Private Sub convertFromHatch(ByRef HatchObj As Hatch)
             Dim MPolyObj As MPolygon = hatchToMPolygon(HatchObj)
-            convertFromMPoly(MPolyObj)
+            If MPolyObj IsNot Nothing Then convertFromMPoly(MPolyObj)
         End Sub
 
         Public ReadOnly Property PolygonOutLines() As List(Of GisPolylineItem)
@@ -1210,6 +1210,7 @@ Public Class TORTERIOGisGeom
                                         Pnts3d.Add(Pnt)
                                     End If
                                 Next
+                                Ent.Dispose()
                             End If
                         Next
                         ' Loops with fewer than three points are skipped without a message.

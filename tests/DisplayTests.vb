@@ -143,17 +143,17 @@ Public Class DisplayTests
 
     ''' <summary>
     ''' &lt;&lt;field|start|end&gt;&gt; templates: a start position or text, an end length or text;
-    ''' a missing column gives nothing.
+    ''' a missing column gives nothing; spaces around the field name are allowed.
     ''' </summary>
     <Fact>
     Public Sub Rules_FieldTemplates()
         Dim Dataset As TORTERIOGisDataset = Points("T", {"CODE"}, New Object() {"AB/CD-EF"})
         Dim Item As TORTERIOGisDisplay.GisDisplayProperties.DisplayPropertyItem = Rule()
         Item.TextUse = True
-        Item.TextValue = "[<<CODE|2|3>>][<<CODE|'/'>>][<<CODE|1|'-'>>][<<CODE|'/'|'X'>>][<<MISSING>>]<<CODE>>"
+        Item.TextValue = "[<<CODE|2|3>>][<<CODE|'/'>>][<<CODE|1|'-'>>][<<CODE|'/'|'X'>>][<<MISSING>>]<<CODE>>[<< CODE >>]"
         Dim Doc As Bricscad.ApplicationServices.Document = NewDocument()
         Dataset.drawObjects(Doc, Rules(Item))
-        Assert.Equal("[B/C][CD-EF][AB/CD][CD-EF][]AB/CD-EF", Drawn(Doc).OfType(Of DBText).Single.TextString)
+        Assert.Equal("[B/C][CD-EF][AB/CD][CD-EF][]AB/CD-EF[AB/CD-EF]", Drawn(Doc).OfType(Of DBText).Single.TextString)
     End Sub
 
     ''' <summary>
@@ -264,8 +264,10 @@ Public Class DisplayTests
         Line3d.HasZ = True
         Dataset.addRecord(Line3d)
         Dataset.addRecord(New TORTERIOGisGeom.GisPolyline(Parts))
+        ' A part without points fails alone: reported, and the other records are drawn with their data.
+        Dataset.addRecord(New TORTERIOGisGeom.GisPolyline(New List(Of List(Of TORTERIOGisGeom.GisPoint)) From {New List(Of TORTERIOGisGeom.GisPoint)}))
         Dim Doc As Bricscad.ApplicationServices.Document = NewDocument()
-        Assert.True(Dataset.drawObjects(Doc, Rules(Rule())))
+        Assert.True(Reports(Sub() Assert.True(Dataset.drawObjects(Doc, Rules(Rule()), True))))
         Dim Ents As List(Of Entity) = Drawn(Doc)
         Dim Lines3d As List(Of Polyline3d) = Ents.OfType(Of Polyline3d).ToList
         Assert.Equal(2, Lines3d.Count)

@@ -48,7 +48,7 @@ Public Class ShapefileTests
         Dim P As TORTERIOGisGeom.GisPoint = CType(Point.getGeom(Point.Rows(0)), TORTERIOGisGeom.GisPoint)
         Assert.Equal({100.5, 200.25}, {P.X, P.Y})
         Assert.Equal({"PNT", 12.5, True}, {"NAME", "VALUE", "FLAG"}.Select(Function(F) Point.getFieldVal(Point.Rows(0), F)))
-        Assert.Equal(Prj, Point.PrjContent)
+        Assert.Equal(Prj & vbCrLf, Point.PrjContent)
 
         Dim PointZ As TORTERIOGisDataset = SaveAndRead(Dataset("PNTZ", TORTERIOGisDataset.GisType.Point, TORTERIOGisDataset.GisSubType.XYZ, New TORTERIOGisGeom.GisPoint(1, 2, 3)))
         P = CType(PointZ.getGeom(PointZ.Rows(0)), TORTERIOGisGeom.GisPoint)
@@ -64,6 +64,12 @@ Public Class ShapefileTests
             New TORTERIOGisGeom.GisPolygon(Ring(0, 0, 10, 0, 10, 10, 0, 10, 0, 0), New List(Of TORTERIOGisGeom.GisPolylineItem) From {Ring(2, 2, 4, 2, 4, 4, 2, 4, 2, 2)})))
         Assert.Equal({"0,0 0,10 10,10 10,0 0,0", "2,2 4,2 4,4 2,4 2,2"}, Rings(Polygon))
         Assert.Single(CType(Polygon.getGeom(Polygon.Rows(0)), TORTERIOGisGeom.GisPolygon).PolygonIslands)
+
+        Dim Dated As New TORTERIOGisDataset("DATED", TORTERIOGisDataset.GisType.Point, XY)
+        Dated.addField("DAY", GetType(DateTime), 8)
+        Dated.addRecord(New TORTERIOGisGeom.GisPoint(1, 2)).Item("DAY") = #1/31/2024#
+        Dated = SaveAndRead(Dated)
+        Assert.Equal(#1/31/2024#, Dated.getFieldVal(Dated.Rows(0), "DAY"))
     End Sub
 
     <Fact>
@@ -101,6 +107,16 @@ Public Class ShapefileTests
         Assert.True(PointSet("NEW").saveDatasetToSHP(FileName, True, False, True))
         Read = TORTERIOGisDataset.getDatasetFromSHP(FileName)
         Assert.Equal("NEW", Read.getFieldVal(Read.Rows(0), "NAME"))
+    End Sub
+
+    ''' <summary>A record without geometry is left out of the file, and the save reports it and fails.</summary>
+    <Fact>
+    Public Sub Save_RecordWithoutGeometry_ReportedAsFailure()
+        Dim FileName As String = IO.Path.Combine(ScratchFolder(), "PNT.shp")
+        Dim Ds As TORTERIOGisDataset = PointSet("PNT")
+        Ds.addRecord({"NAME"}, {"NOGEOM"})
+        Assert.True(Reports(Sub() Assert.False(Ds.saveDatasetToSHP(FileName, False, False, True))))
+        Assert.Equal(1, TORTERIOGisDataset.getDatasetFromSHP(FileName).Count)
     End Sub
 
     <Fact>

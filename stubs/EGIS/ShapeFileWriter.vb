@@ -86,13 +86,12 @@ Namespace EGIS.ShapeFileLib
                         Case Else : field.Value = Nothing
                     End Select
                 Case Esri.Dbf.DbfType.Date
+                    ' Only the DBF date form yyyyMMdd makes a date; other text leaves the field empty.
                     Dim d As DateTime
-                    If trimmed = "" Then
-                        field.Value = Nothing
-                    ElseIf DateTime.TryParseExact(trimmed, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then
+                    If DateTime.TryParseExact(trimmed, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then
                         field.Value = d
                     Else
-                        field.Value = DateTime.Parse(trimmed)
+                        field.Value = Nothing
                     End If
             End Select
         End Sub
