@@ -74,11 +74,11 @@ Public Class SolvaRia
                     ' Only Teigha runtime exceptions are caught. One of them ends the loop, so
                     ' files after the failing one are not drawn, and the error is logged rather
                     ' than raised. Other exception types leave this method.
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Unknown Exception", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                    TORTERIOTools.TORTERIOMessaging.MessageAdd2(Exception_UnknownError, ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                 End Try
 
             Else
-                TORTERIOTools.TORTERIOMessaging.MessageAdd2("No SHP-Files selected", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2(Exception_Filesystem_NoShpFilesSelected, Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
             End If
         End If
 
@@ -1002,11 +1002,11 @@ Public Class SolvaRia
                 Catch ex As Teigha.Runtime.Exception
                     ' Only Teigha runtime exceptions end up here. Files after the failing one are
                     ' not drawn.
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Unknown Exception", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                    TORTERIOTools.TORTERIOMessaging.MessageAdd2(Exception_UnknownError, ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                 End Try
 
             Else
-                TORTERIOTools.TORTERIOMessaging.MessageAdd2("No SHP-Files selected", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2(Exception_Filesystem_NoShpFilesSelected, Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
             End If
         End If
 

@@ -202,10 +202,10 @@ Partial Public Class TORTERIOGisDataset
             Dim tValExtern As String = ""
             Dim tVal As Object = Value
             'ShapefileFields mit Null im DataRow?
-            If (tVal Is Nothing OrElse IsDBNull(tVal)) AndAlso FieldDescExtern.FieldName.StartsWith("TORTERIO") Then
-                Dim tGeom As TORTERIOGisGeom.GisGeomBase = CType(SourceRow.Item("TORTERIOGeomOBJ"), TORTERIOGisGeom.GisGeomBase)
+            If (tVal Is Nothing OrElse IsDBNull(tVal)) AndAlso FieldDescExtern.FieldName.StartsWith(FieldNameGlobalPrefix) Then
+                Dim tGeom As TORTERIOGisGeom.GisGeomBase = CType(SourceRow.Item(FieldName_GeomObj), TORTERIOGisGeom.GisGeomBase)
                 Select Case FieldDescExtern.FieldName
-                    Case "TORTERIOExMin"
+                    Case FieldName_GeomExtentsMin
                         Select Case tGeom.GetType
                             Case GetType(TORTERIOGisGeom.GisPoint)
                                 tVal = CType(tGeom, TORTERIOGisGeom.GisPoint).getAsPoint2D
@@ -214,7 +214,7 @@ Partial Public Class TORTERIOGisDataset
                             Case GetType(TORTERIOGisGeom.GisPolygon)
                                 tVal = CType(tGeom, TORTERIOGisGeom.GisPolygon).Extents2D.MinPoint
                         End Select
-                    Case "TORTERIOExMax"
+                    Case FieldName_GeomExtentsMax
                         Select Case tGeom.GetType
                             Case GetType(TORTERIOGisGeom.GisPoint)
                                 tVal = CType(tGeom, TORTERIOGisGeom.GisPoint).getAsPoint2D
@@ -223,7 +223,7 @@ Partial Public Class TORTERIOGisDataset
                             Case GetType(TORTERIOGisGeom.GisPolygon)
                                 tVal = CType(tGeom, TORTERIOGisGeom.GisPolygon).Extents2D.MaxPoint
                         End Select
-                    Case "TORTERIOArea"
+                    Case FieldName_GeomArea
                         Select Case tGeom.GetType
                             Case GetType(TORTERIOGisGeom.GisPoint)
                             Case GetType(TORTERIOGisGeom.GisPolyline)
@@ -353,7 +353,7 @@ Partial Public Class TORTERIOGisDataset
     ''' </summary>
     Private Sub createBaseStructure()
         '--> Join-ID
-        Dim tCol = New DataColumn("TORTERIOGeomID", GetType(Integer))
+        Dim tCol = New DataColumn(FieldName_GeomID, GetType(Integer))
         tCol.AutoIncrement = True
         tCol.AutoIncrementSeed = 1
         tCol.AutoIncrementStep = 1
@@ -361,13 +361,13 @@ Partial Public Class TORTERIOGisDataset
         '--> Geometry
         Select Case pGisType
             Case GisType.Point
-                pDataTable.Columns.Add(GisDataField.getAsDataColumn("TORTERIOGeomOBJ", GetType(TORTERIOGisGeom.GisPoint), -1, -1))
+                pDataTable.Columns.Add(GisDataField.getAsDataColumn(FieldName_GeomObj, GetType(TORTERIOGisGeom.GisPoint), -1, -1))
             Case GisType.PointArr
-                pDataTable.Columns.Add(GisDataField.getAsDataColumn("TORTERIOGeomOBJ", GetType(TORTERIOGisGeom.GisPointArr), -1, -1))
+                pDataTable.Columns.Add(GisDataField.getAsDataColumn(FieldName_GeomObj, GetType(TORTERIOGisGeom.GisPointArr), -1, -1))
             Case GisType.PolyLine
-                pDataTable.Columns.Add(GisDataField.getAsDataColumn("TORTERIOGeomOBJ", GetType(TORTERIOGisGeom.GisPolyline), -1, -1))
+                pDataTable.Columns.Add(GisDataField.getAsDataColumn(FieldName_GeomObj, GetType(TORTERIOGisGeom.GisPolyline), -1, -1))
             Case GisType.Polygon
-                pDataTable.Columns.Add(GisDataField.getAsDataColumn("TORTERIOGeomOBJ", GetType(TORTERIOGisGeom.GisPolygon), -1, -1))
+                pDataTable.Columns.Add(GisDataField.getAsDataColumn(FieldName_GeomObj, GetType(TORTERIOGisGeom.GisPolygon), -1, -1))
             ' MultiPatch, NullShape and Unknown get no geometry column, so rows of such datasets
             ' cannot take a geometry.
             Case GisType.MultiPatch
@@ -375,9 +375,9 @@ Partial Public Class TORTERIOGisDataset
             Case GisType.Unknown
         End Select
         '--> reduced Datasets
-        pDataTable.Columns.Add(GisDataField.getAsDataColumn("TORTERIOExMin", GetType(TORTERIOGisGeom.GisPoint), -1, -1))
-        pDataTable.Columns.Add(GisDataField.getAsDataColumn("TORTERIOExMax", GetType(TORTERIOGisGeom.GisPoint), -1, -1))
-        pDataTable.Columns.Add(GisDataField.getAsDataColumn("TORTERIOArea", GetType(Double), -1, -1))
+        pDataTable.Columns.Add(GisDataField.getAsDataColumn(FieldName_GeomExtentsMin, GetType(TORTERIOGisGeom.GisPoint), -1, -1))
+        pDataTable.Columns.Add(GisDataField.getAsDataColumn(FieldName_GeomExtentsMax, GetType(TORTERIOGisGeom.GisPoint), -1, -1))
+        pDataTable.Columns.Add(GisDataField.getAsDataColumn(FieldName_GeomArea, GetType(Double), -1, -1))
         '--> number of internal cols.
         pDataTable_internalFieldsCount = pDataTable.Columns.Count
 
@@ -512,12 +512,12 @@ Partial Public Class TORTERIOGisDataset
                                 ' For a point, the single Z or M value is the first value of the
                                 ' first part. M values go into the same constructor slot as Z.
                                 Dim tZValue As Double = tShpReader.GetShapeZData(i)(0)(0)
-                                tRow("TORTERIOGeomOBJ") = New TORTERIOGisGeom.GisPoint(tGeomShp(0)(0), tZValue, True)
+                                tRow(FieldName_GeomObj) = New TORTERIOGisGeom.GisPoint(tGeomShp(0)(0), tZValue, True)
                             ElseIf tGisSubType = GisSubType.XYM Then
                                 Dim tMValue As Double = tShpReader.GetShapeMDataD(i)(0)(0)
-                                tRow("TORTERIOGeomOBJ") = New TORTERIOGisGeom.GisPoint(tGeomShp(0)(0), tMValue, False)
+                                tRow(FieldName_GeomObj) = New TORTERIOGisGeom.GisPoint(tGeomShp(0)(0), tMValue, False)
                             Else
-                                tRow("TORTERIOGeomOBJ") = New TORTERIOGisGeom.GisPoint(tGeomShp(0)(0))
+                                tRow(FieldName_GeomObj) = New TORTERIOGisGeom.GisPoint(tGeomShp(0)(0))
                             End If
                         Case GisType.PointArr
                             If tGisSubType = GisSubType.XYZ Then
@@ -527,21 +527,21 @@ Partial Public Class TORTERIOGisDataset
                                 ' elements.
                                 Dim pez As Double() = New Double(tZValues.GetUpperBound(0)) {}
                                 Array.Copy(tZValues, pez, tZValues.Length)
-                                tRow("TORTERIOGeomOBJ") = New TORTERIOGisGeom.GisPointArr(tGeomShp(0), pez, True)
+                                tRow(FieldName_GeomObj) = New TORTERIOGisGeom.GisPointArr(tGeomShp(0), pez, True)
                             ElseIf tGisSubType = GisSubType.XYM Then
                                 Dim tMValues As Double() = tShpReader.GetShapeMDataD(i)(0)
-                                tRow("TORTERIOGeomOBJ") = New TORTERIOGisGeom.GisPointArr(tGeomShp(0), tMValues, False)
+                                tRow(FieldName_GeomObj) = New TORTERIOGisGeom.GisPointArr(tGeomShp(0), tMValues, False)
                             Else
-                                tRow("TORTERIOGeomOBJ") = New TORTERIOGisGeom.GisPointArr(tGeomShp(0))
+                                tRow(FieldName_GeomObj) = New TORTERIOGisGeom.GisPointArr(tGeomShp(0))
                             End If
                         Case GisType.PolyLine
                             Dim tValue As TORTERIOGisGeom.GisPolyline = New TORTERIOGisGeom.GisPolyline(tGeomShp)
-                            tRow("TORTERIOGeomOBJ") = tValue
+                            tRow(FieldName_GeomObj) = tValue
                         Case GisType.Polygon
                             Dim tValue As TORTERIOGisGeom.GisPolygon = New TORTERIOGisGeom.GisPolygon(tGeomShp)
-                            tRow("TORTERIOGeomOBJ") = tValue
+                            tRow(FieldName_GeomObj) = tValue
                             '--> reduced
-                            tRow("TORTERIOArea") = tValue.Area
+                            tRow(FieldName_GeomArea) = tValue.Area
                         Case GisType.MultiPatch
                         Case GisType.NullShape
                     End Select
@@ -550,7 +550,7 @@ Partial Public Class TORTERIOGisDataset
 
 
         Catch ex As Exception
-            TORTERIOMessaging.MessageAdd2("Unknown Exception", ex)
+            TORTERIOMessaging.MessageAdd2(Exception_UnknownError, ex)
             tSuccess = False
         Finally
             ' The readers are closed in Finally so the .shp and .dbf files are released even when
@@ -613,11 +613,11 @@ Partial Public Class TORTERIOGisDataset
                     End If
                 Next
             Else
-                TORTERIOMessaging.MessageAdd2("No (valid) objects found")
+                TORTERIOMessaging.MessageAdd2(Exception_GeomExportSelection_noObjectsFound)
             End If
 
         Catch ex As Exception
-            TORTERIOMessaging.MessageAdd2("Unknown Exception", ex)
+            TORTERIOMessaging.MessageAdd2(Exception_UnknownError, ex)
             tDataset = Nothing
         Finally
             If tTrAct IsNot Nothing Then
@@ -653,7 +653,7 @@ Partial Public Class TORTERIOGisDataset
                 ' Rows are built directly on the table. A Nothing entry skips its field, which
                 ' then stays DBNull.
                 Dim tDataRow As DataRow = tDataset.pDataTable.NewRow
-                tDataRow("TORTERIOGeomOBJ") = tGeom
+                tDataRow(FieldName_GeomObj) = tGeom
 
                 '--> get values
                 'HOEHE
@@ -682,7 +682,7 @@ Partial Public Class TORTERIOGisDataset
             Next
 
         Catch ex As Exception
-            TORTERIOMessaging.MessageAdd2("Unknown Exception", ex)
+            TORTERIOMessaging.MessageAdd2(Exception_UnknownError, ex)
             tDataset = Nothing
         End Try
 
@@ -699,7 +699,7 @@ Partial Public Class TORTERIOGisDataset
         If tValidData Then
             If pDataTable Is Nothing OrElse Not pDataTable.Rows.Count > 0 Then
                 If sendErrMsgIfNoRecords Then
-                    TORTERIOMessaging.MessageAdd2("No valid data")
+                    TORTERIOMessaging.MessageAdd2(Exception_DataTable_NoValidData)
                     tValidData = False
                     tSuccess = False
                 Else
@@ -766,7 +766,7 @@ Partial Public Class TORTERIOGisDataset
                     ' loop goes on, and the save returns False.
                     Try
                         '-> Geom as Extern Struc
-                        Dim tGeom As TORTERIOGisGeom.GisGeomBase = CType(tRow("TORTERIOGeomOBJ"), TORTERIOGisGeom.GisGeomBase)
+                        Dim tGeom As TORTERIOGisGeom.GisGeomBase = CType(tRow(FieldName_GeomObj), TORTERIOGisGeom.GisGeomBase)
                         Dim tValExtern() As String = getDbfValuesExternal(tRow, tFieldDescs)
 
                         ' Points are written through the overload with a point count of 1. All
@@ -786,7 +786,7 @@ Partial Public Class TORTERIOGisDataset
                 'Projectionsfile
                 createPrjFile(FileName, PRJFileContent)
             Catch ex As Exception
-                TORTERIOMessaging.MessageAdd2("Unknown Exception", ex)
+                TORTERIOMessaging.MessageAdd2(Exception_UnknownError, ex)
                 tValidData = False
                 tSuccess = False
             Finally
@@ -897,11 +897,11 @@ Partial Public Class TORTERIOGisDataset
                 Dim tWriteItem As Boolean = True
                 '--> exclude "TORTERIOGeomOBJ"
                 If tWriteItem Then
-                    tWriteItem = tCol.ColumnName <> "TORTERIOGeomOBJ"
+                    tWriteItem = tCol.ColumnName <> FieldName_GeomObj
                 End If
                 If tWriteItem Then
                     '--> exclude internl columns (start with "TORTERIO") dependig on param. ExportInternalColumns
-                    tWriteItem = If(Not tCol.ColumnName.StartsWith("TORTERIO"), True, ExportInternalColumns)
+                    tWriteItem = If(Not tCol.ColumnName.StartsWith(FieldNameGlobalPrefix), True, ExportInternalColumns)
                     '--> Daten füllen
                     If tWriteItem Then
                         Try
@@ -911,13 +911,13 @@ Partial Public Class TORTERIOGisDataset
                             ReDim Preserve tFields(tFields.Length)
                             tFields(tFields.Length - 1) = tFieldDescExt
                         Catch ex As Exception
-                            TORTERIOMessaging.MessageAdd2("Unknown Exception", ex)
+                            TORTERIOMessaging.MessageAdd2(Exception_UnknownError, ex)
                         End Try
                     End If
                 End If
             Next
         Else
-            TORTERIOMessaging.MessageAdd2("Table not valid or no records exist")
+            TORTERIOMessaging.MessageAdd2(Exception_DataTable_notValid)
         End If
         Return tFields
     End Function
@@ -936,7 +936,7 @@ Partial Public Class TORTERIOGisDataset
         For Each tCol As DataColumn In Columns
             ' The geometry column is never written and keeps its name, under which every row's
             ' geometry is read.
-            If tCol.ColumnName.Length > NameLengthMax AndAlso tCol.ColumnName <> "TORTERIOGeomOBJ" Then
+            If tCol.ColumnName.Length > NameLengthMax AndAlso tCol.ColumnName <> FieldName_GeomObj Then
                 ' Shortened names keep the first NameLengthMax - 1 characters and get one more
                 ' character from a candidate list. The candidates are the original character at
                 ' position NameLengthMax, then the last character, then 1-9 and A-Z. With 10,
@@ -978,7 +978,7 @@ Partial Public Class TORTERIOGisDataset
     Public Function getGeom(ByRef Row As DataRow) As TORTERIOGisGeom.GisGeomBase
         Dim tVal As TORTERIOGisGeom.GisGeomBase = Nothing
         Try
-            If Row IsNot Nothing Then tVal = CType(Row.Item("TORTERIOGeomOBJ"), TORTERIOGisGeom.GisGeomBase)
+            If Row IsNot Nothing Then tVal = CType(Row.Item(FieldName_GeomObj), TORTERIOGisGeom.GisGeomBase)
         Catch ex As Exception
             tVal = Nothing
         End Try
@@ -1007,7 +1007,7 @@ Partial Public Class TORTERIOGisDataset
                 Dim tObjIDs As ObjectId() = {}
                 '--> iterate rows
                 For Each tRow As DataRow In pDataTable.Rows
-                    Dim tGeom As TORTERIOGisGeom.GisGeomBase = CType(tRow.Item("TORTERIOGeomOBJ"), TORTERIOGisGeom.GisGeomBase)
+                    Dim tGeom As TORTERIOGisGeom.GisGeomBase = CType(tRow.Item(FieldName_GeomObj), TORTERIOGisGeom.GisGeomBase)
                     Dim tDrawResult As ObjectId() = tGeom.drawGeom(tTrAct, tBlTable, DisplayProps, tRow, createEEDfromRowData)
                     ' Appends this row's IDs at the end. For example, 3 existing and 2 new IDs
                     ' give upper bound 4, and the copy starts at index 3. A row that failed to
@@ -1025,7 +1025,7 @@ Partial Public Class TORTERIOGisDataset
 
                 tSuccess = True
             Catch ex As Exception
-                TORTERIOMessaging.MessageAdd2("Unknown Exception", ex)
+                TORTERIOMessaging.MessageAdd2(Exception_UnknownError, ex)
                 tSuccess = False
             Finally
                 If tTrAct IsNot Nothing Then
@@ -1038,7 +1038,7 @@ Partial Public Class TORTERIOGisDataset
                 End If
             End Try
         Else
-            TORTERIOMessaging.MessageAdd2("Table not valid or no records exist")
+            TORTERIOMessaging.MessageAdd2(Exception_DataTable_notValid)
         End If
 
         Return tSuccess
@@ -1052,7 +1052,7 @@ Partial Public Class TORTERIOGisDataset
         ' added.
         Dim tVal As DataRow = Nothing
         If pDataTable Is Nothing Then
-            TORTERIOMessaging.MessageAdd2("Table not initialized")
+            TORTERIOMessaging.MessageAdd2(Exception_DataTable_TableNotInitialized)
         Else
             Try
                 Dim tSuccess As Boolean = True
@@ -1071,11 +1071,11 @@ Partial Public Class TORTERIOGisDataset
                     pDataTable.Rows.Add(tNewRow)
                     tVal = tNewRow
                 Else
-                    TORTERIOMessaging.MessageAdd2("Error writing value to field")
+                    TORTERIOMessaging.MessageAdd2(Exception_DataTable_WriteFieldValueErr)
                     tVal = Nothing
                 End If
             Catch ex As Exception
-                TORTERIOMessaging.MessageAdd2("Error writing value to field", ex)
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_WriteFieldValueErr, ex)
                 tVal = Nothing
             End Try
         End If
@@ -1090,7 +1090,7 @@ Partial Public Class TORTERIOGisDataset
     Public Function addRecord(ByRef TrAct As Transaction, ObjID As ObjectId, ExportCadProperties As Boolean, ExportLayerProperties As Boolean, ExportAttValues As Boolean, ExportBlRefTextContent As Boolean) As DataRow
         Dim tRow As DataRow = Nothing
         If pDataTable Is Nothing Then
-            TORTERIOMessaging.MessageAdd2("Table not initialized")
+            TORTERIOMessaging.MessageAdd2(Exception_DataTable_TableNotInitialized)
         Else
             Try
                 Dim tObj As Entity = Nothing
@@ -1149,7 +1149,7 @@ Partial Public Class TORTERIOGisDataset
                 '--> create new record
                 If tSuccess Then
                     tNewRow = pDataTable.NewRow
-                    tNewRow("TORTERIOGeomOBJ") = tGeom
+                    tNewRow(FieldName_GeomObj) = tGeom
                 End If
 
                 If tSuccess AndAlso ExportCadProperties Then addRecord_EvalCadProperties(tNewRow, tObj)
@@ -1169,7 +1169,7 @@ Partial Public Class TORTERIOGisDataset
                     tRow = tNewRow
                 End If
             Catch ex As Exception
-                TORTERIOMessaging.MessageAdd2("Error writing value to field", ex)
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_WriteFieldValueErr, ex)
                 tRow = Nothing
             End Try
         End If
@@ -1182,16 +1182,16 @@ Partial Public Class TORTERIOGisDataset
     Public Function addRecord(ByRef GeomObj As TORTERIOGisGeom.GisGeomBase) As DataRow
         Dim tVal As DataRow = Nothing
         If pDataTable Is Nothing Then
-            TORTERIOMessaging.MessageAdd2("Table not initialized")
+            TORTERIOMessaging.MessageAdd2(Exception_DataTable_TableNotInitialized)
         Else
             Try
                 Dim tNewRow As DataRow = pDataTable.NewRow
-                tNewRow("TORTERIOGeomOBJ") = CType(GeomObj, TORTERIOGisGeom.GisGeomBase)
+                tNewRow(FieldName_GeomObj) = CType(GeomObj, TORTERIOGisGeom.GisGeomBase)
                 '--> add new record to table
                 pDataTable.Rows.Add(tNewRow)
                 tVal = tNewRow
             Catch ex As Exception
-                TORTERIOMessaging.MessageAdd2("Error new record in table", ex)
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_CreateRecordErr, ex)
                 tVal = Nothing
             End Try
         End If
@@ -1205,7 +1205,7 @@ Partial Public Class TORTERIOGisDataset
     Public Function addRecord(ByRef GeomObj As TORTERIOGisGeom.GisGeomBase, ByRef AttributiveData As DataRow) As DataRow
         Dim tVal As DataRow = Nothing
         If pDataTable Is Nothing Then
-            TORTERIOMessaging.MessageAdd2("Table not initialized")
+            TORTERIOMessaging.MessageAdd2(Exception_DataTable_TableNotInitialized)
         Else
             Try
                 '-> create necessary fieldstructure
@@ -1216,7 +1216,7 @@ Partial Public Class TORTERIOGisDataset
                 End If
                 '--> new Row
                 Dim tNewRow As DataRow = pDataTable.NewRow
-                tNewRow("TORTERIOGeomOBJ") = CType(GeomObj, TORTERIOGisGeom.GisGeomBase)
+                tNewRow(FieldName_GeomObj) = CType(GeomObj, TORTERIOGisGeom.GisGeomBase)
                 '--> add values if data is present
                 If AttributiveData IsNot Nothing Then
                     For Each tCol As DataColumn In AttributiveData.Table.Columns
@@ -1227,7 +1227,7 @@ Partial Public Class TORTERIOGisDataset
                 pDataTable.Rows.Add(tNewRow)
                 tVal = tNewRow
             Catch ex As Exception
-                TORTERIOMessaging.MessageAdd2("Error new record in table", ex)
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_CreateRecordErr, ex)
                 tVal = Nothing
             End Try
         End If
@@ -1242,7 +1242,7 @@ Partial Public Class TORTERIOGisDataset
     Public Function addRecord(ByRef TrAct As Transaction, ByRef MPolyObj As MPolygon, ByRef CentroidObj As Entity, ExportCadProperties As Boolean, ExportLayerProperties As Boolean, ExportAttValues As Boolean, ExportBlRefTextContent As Boolean) As DataRow
         Dim tVal As DataRow = Nothing
         If pDataTable Is Nothing Then
-            TORTERIOMessaging.MessageAdd2("Table not initialized")
+            TORTERIOMessaging.MessageAdd2(Exception_DataTable_TableNotInitialized)
         Else
             Try
                 Dim tNewRow As DataRow = pDataTable.NewRow
@@ -1268,7 +1268,7 @@ Partial Public Class TORTERIOGisDataset
                 End If
                 If tSuccess Then
                     tNewRow = pDataTable.NewRow
-                    tNewRow("TORTERIOGeomOBJ") = tGeom
+                    tNewRow(FieldName_GeomObj) = tGeom
                 End If
                 If tSuccess AndAlso ExportCadProperties Then addRecord_EvalCadProperties(tNewRow, MPolyObj)
                 If tSuccess AndAlso ExportLayerProperties Then addRecord_EvalLayerProperties(tNewRow, MPolyObj, TrAct)
@@ -1289,7 +1289,7 @@ Partial Public Class TORTERIOGisDataset
                     tVal = tNewRow
                 End If
             Catch ex As Exception
-                TORTERIOMessaging.MessageAdd2("Error writing value to field", ex)
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_WriteFieldValueErr, ex)
                 tVal = Nothing
             End Try
         End If
@@ -1299,7 +1299,7 @@ Partial Public Class TORTERIOGisDataset
     Public Function addRecord(ByRef TrAct As Transaction, ByRef Curve As Curve, ByRef AttObj As Entity, ExportCadProperties As Boolean, ExportLayerProperties As Boolean, ExportAttValues As Boolean, ExportBlRefTextContent As Boolean) As DataRow
         Dim tVal As DataRow = Nothing
         If pDataTable Is Nothing Then
-            TORTERIOMessaging.MessageAdd2("Table not initialized")
+            TORTERIOMessaging.MessageAdd2(Exception_DataTable_TableNotInitialized)
         Else
             Try
                 '--> new Row
@@ -1342,7 +1342,7 @@ Partial Public Class TORTERIOGisDataset
                 '--> create new record
                 If tSuccess Then
                     tNewRow = pDataTable.NewRow
-                    tNewRow("TORTERIOGeomOBJ") = tGeom
+                    tNewRow(FieldName_GeomObj) = tGeom
                 End If
 
                 If tSuccess AndAlso ExportCadProperties Then addRecord_EvalCadProperties(tNewRow, Curve)
@@ -1364,7 +1364,7 @@ Partial Public Class TORTERIOGisDataset
                     tVal = tNewRow
                 End If
             Catch ex As Exception
-                TORTERIOMessaging.MessageAdd2("Error writing value to field", ex)
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_WriteFieldValueErr, ex)
                 tVal = Nothing
             End Try
         End If
@@ -1373,38 +1373,38 @@ Partial Public Class TORTERIOGisDataset
     End Function
 
     Private Sub addRecord_EvalCadProperties(ByRef Row As DataRow, ByRef Ent As Teigha.DatabaseServices.Entity)
-        setFieldVal(Row, "LAYNAME", Ent.Layer)
+        setFieldVal(Row, FieldName_GeomLayName, Ent.Layer)
         Dim tColor As Teigha.Colors.Color = Ent.Color
         Select Case tColor.ColorMethod
             ' ByLayer, ByBlock and ACI colours are written as an index. Every other colour method
             ' becomes "R,G,B" text, e.g. "255,128,0".
             Case Colors.ColorMethod.ByLayer, Colors.ColorMethod.ByBlock, Colors.ColorMethod.ByAci
-                setFieldVal(Row, "COLORINDEX", tColor.ColorIndex)
+                setFieldVal(Row, FieldName_GeomColor256, tColor.ColorIndex)
             Case Else
-                setFieldVal(Row, "COLORRGB", tColor.Red.ToString & "," & tColor.Green.ToString & "," & tColor.Blue.ToString)
+                setFieldVal(Row, FieldName_GeomColorRGB, tColor.Red.ToString & "," & tColor.Green.ToString & "," & tColor.Blue.ToString)
         End Select
 
         Select Case Ent.LineWeight
             Case LineWeight.ByLayer '-1
-                setFieldVal(Row, "LINEWEIGHT", "BYLAYER")
+                setFieldVal(Row, FieldName_GeomLineweight, "BYLAYER")
             Case LineWeight.ByBlock '-2
-                setFieldVal(Row, "LINEWEIGHT", "BYBLOCK")
+                setFieldVal(Row, FieldName_GeomLineweight, "BYBLOCK")
             Case LineWeight.ByLineWeightDefault '-3
-                setFieldVal(Row, "LINEWEIGHT", "BYLAYER")
+                setFieldVal(Row, FieldName_GeomLineweight, "BYLAYER")
             Case Else
                 ' Line weights are stored in hundredths of a millimetre, so 25 becomes 0.25. The
                 ' default line weight is written as BYLAYER.
-                setFieldVal(Row, "LINEWEIGHT", Val(Ent.LineWeight) * 0.01)
+                setFieldVal(Row, FieldName_GeomLineweight, Val(Ent.LineWeight) * 0.01)
         End Select
-        setFieldVal(Row, "LINETYPE", Ent.Linetype)
+        setFieldVal(Row, FieldName_GeomLinetype, Ent.Linetype)
     End Sub
 
     Private Sub addRecord_EvalTextProperties(ByRef Row As DataRow, ByRef TextObj As DBText)
-        setFieldVal(Row, "TEXT", TextObj.TextString)
+        setFieldVal(Row, FieldName_GeomTextValue, TextObj.TextString)
         ' Radians to degrees, e.g. π/2 gives 90.
-        setFieldVal(Row, "ROTATION", CDbl((TextObj.Rotation * 180) / Math.PI))
-        setFieldVal(Row, "TEXTSIZE", TextObj.Height)
-        setFieldVal(Row, "TEXTSTYLE", TextObj.TextStyleName)
+        setFieldVal(Row, FieldName_GeomRotDegree, CDbl((TextObj.Rotation * 180) / Math.PI))
+        setFieldVal(Row, FieldName_GeomTextSize, TextObj.Height)
+        setFieldVal(Row, FieldName_GeomTextStyle, TextObj.TextStyleName)
         ' TEXTALIGN is the vertical letter followed by the horizontal one, e.g. top right gives
         ' "TR". Baseline and bottom both give "B", and Fit and Align count as left.
         Dim tTextAlign As String = "DEFAULT"
@@ -1432,7 +1432,7 @@ Partial Public Class TORTERIOGisDataset
             Case TextHorizontalMode.TextRight
                 tTextAlign = tTextAlign & "R"
         End Select
-        setFieldVal(Row, "TEXTALIGN", tTextAlign)
+        setFieldVal(Row, FieldName_GeomTextAlignment, tTextAlign)
     End Sub
     ''' <summary>
     ''' Attribute tags become column names. With ExportBlRefTextContent, each TEXT in the block
@@ -1440,11 +1440,11 @@ Partial Public Class TORTERIOGisDataset
     ''' </summary>
     Private Sub addRecord_EvalBlRefProperties(ByRef Row As DataRow, ByRef BlRef As BlockReference, ByRef TrAct As Transaction, ExportAttValues As Boolean, ExportBlRefTextContent As Boolean)
         'BlockName
-        setFieldVal(Row, "BLOCKNAME", BlRef.Name)
-        setFieldVal(Row, "ROTATION", CDbl((BlRef.Rotation * 180) / Math.PI))
-        setFieldVal(Row, "BLOCKSCALX", BlRef.ScaleFactors.X)
-        setFieldVal(Row, "BLOCKSCALY", BlRef.ScaleFactors.Y)
-        setFieldVal(Row, "BLOCKSCALZ", BlRef.ScaleFactors.Z)
+        setFieldVal(Row, FieldName_GeomBlockName, BlRef.Name)
+        setFieldVal(Row, FieldName_GeomRotDegree, CDbl((BlRef.Rotation * 180) / Math.PI))
+        setFieldVal(Row, FieldName_GeomBlockScaleX, BlRef.ScaleFactors.X)
+        setFieldVal(Row, FieldName_GeomBlockScaleY, BlRef.ScaleFactors.Y)
+        setFieldVal(Row, FieldName_GeomBlockScaleZ, BlRef.ScaleFactors.Z)
         If ExportAttValues Then
             If BlRef.AttributeCollection IsNot Nothing Then
                 For Each tAttRefID As ObjectId In BlRef.AttributeCollection
@@ -1507,7 +1507,7 @@ Partial Public Class TORTERIOGisDataset
         Dim tVal As Boolean = False
         Try
             If pDataTable Is Nothing Then
-                TORTERIOMessaging.MessageAdd2("Table not initialized")
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_TableNotInitialized)
             ElseIf pDataTable.Columns.Contains(ColName) Then
                 TORTERIOMessaging.MessageAdd2("Field already exists (" & ColName & ")")
             Else
@@ -1523,7 +1523,7 @@ Partial Public Class TORTERIOGisDataset
                 tVal = True
             End If
         Catch ex As Exception
-            TORTERIOMessaging.MessageAdd2("Unknown Exception")
+            TORTERIOMessaging.MessageAdd2(Exception_UnknownError)
         End Try
         Return tVal
     End Function
@@ -1536,15 +1536,15 @@ Partial Public Class TORTERIOGisDataset
         Dim tVal As Boolean = False
         Try
             If pDataTable Is Nothing Then
-                TORTERIOMessaging.MessageAdd2("Table not initialized")
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_TableNotInitialized)
             ElseIf pDataTable.Columns.Contains(FieldDescExternal.FieldName) Then
-                TORTERIOMessaging.MessageAdd2("Field already exists", Nothing, TORTERIOMessaging.MsgTypes.Hint, False)
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_FieldExists, Nothing, TORTERIOMessaging.MsgTypes.Hint, False)
             Else
                 pDataTable.Columns.Add(GisDataField.getAsDataColumn(FieldDescExternal))
                 tVal = True
             End If
         Catch ex As Exception
-            TORTERIOMessaging.MessageAdd2("Unknown Exception")
+            TORTERIOMessaging.MessageAdd2(Exception_UnknownError)
         End Try
         Return tVal
     End Function
@@ -1552,7 +1552,7 @@ Partial Public Class TORTERIOGisDataset
         Dim tVal As Boolean = False
         Try
             If pDataTable Is Nothing Then
-                TORTERIOMessaging.MessageAdd2("Table not initialized")
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_TableNotInitialized)
             ElseIf pDataTable.Columns.Contains(GisField.FieldName) Then
                 TORTERIOMessaging.MessageAdd2("Field already exists (" & GisField.FieldName & ")")
             Else
@@ -1560,7 +1560,7 @@ Partial Public Class TORTERIOGisDataset
                 tVal = True
             End If
         Catch ex As Exception
-            TORTERIOMessaging.MessageAdd2("Unknown Exception")
+            TORTERIOMessaging.MessageAdd2(Exception_UnknownError)
         End Try
         Return tVal
     End Function
@@ -1568,7 +1568,7 @@ Partial Public Class TORTERIOGisDataset
         Dim tVal As New List(Of GisDataField)
         Try
             If pDataTable Is Nothing Then
-                TORTERIOMessaging.MessageAdd2("Table not initialized")
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_TableNotInitialized)
                 tVal = Nothing
             Else
                 ' Internal columns are listed too. One column that cannot be described, such as an
@@ -1580,7 +1580,7 @@ Partial Public Class TORTERIOGisDataset
                 If Not tVal.Count > 0 Then tVal = Nothing
             End If
         Catch ex As Exception
-            TORTERIOMessaging.MessageAdd2("Unknown Exception")
+            TORTERIOMessaging.MessageAdd2(Exception_UnknownError)
             tVal = Nothing
         End Try
         Return tVal
@@ -1589,14 +1589,14 @@ Partial Public Class TORTERIOGisDataset
         Dim tVal As Boolean = False
         Try
             If pDataTable Is Nothing Then
-                TORTERIOMessaging.MessageAdd2("Table not initialized")
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_TableNotInitialized)
             ElseIf pDataTable.Columns.Contains(FieldName) Then
                 tVal = True
             Else
                 tVal = False
             End If
         Catch ex As Exception
-            TORTERIOMessaging.MessageAdd2("Unknown Exception")
+            TORTERIOMessaging.MessageAdd2(Exception_UnknownError)
         End Try
         Return tVal
     End Function
@@ -1609,7 +1609,7 @@ Partial Public Class TORTERIOGisDataset
         Dim tVal As Boolean = True
         Try
             If Row Is Nothing Then
-                TORTERIOMessaging.MessageAdd2("Record/Row not initialized")
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_RowNotInitialized)
             Else
                 Dim tColumn As DataColumn = Nothing
                 If Not pDataTable.Columns.Contains(Fieldname) Then
@@ -1667,7 +1667,7 @@ Partial Public Class TORTERIOGisDataset
         Dim tVal As Object = Nothing
         Try
             If Row Is Nothing Then
-                TORTERIOMessaging.MessageAdd2("Record/Row not initialized")
+                TORTERIOMessaging.MessageAdd2(Exception_DataTable_RowNotInitialized)
             Else
                 Dim tColumn As DataColumn = Nothing
                 If Not pDataTable.Columns.Contains(Fieldname) Then

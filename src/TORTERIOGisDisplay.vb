@@ -271,7 +271,7 @@ Public Class TORTERIOGisDisplay
                 Ent.LineWeight = Me.getLineweight(Me.EntLineweight, Me.EntLineweightDefault, Row, AcadDocDB, True, True)
 
                 Catch ex As Exception
-                    TORTERIOMessaging.MessageAdd2("Error assigning properties to entity", ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
+                    TORTERIOMessaging.MessageAdd2(Exception_GeomSetProperties, ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
                     retval = False
                 End Try
 
@@ -306,7 +306,7 @@ Public Class TORTERIOGisDisplay
                     Ent.LineWeight = Me.getLineweight(Me.FillLineweight, Me.FillLineweightDefault, Row, AcadDocDB, True, True)
 
                 Catch ex As Exception
-                    TORTERIOMessaging.MessageAdd2("Error assigning properties to entity", ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
+                    TORTERIOMessaging.MessageAdd2(Exception_GeomSetProperties, ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
                     retval = False
                 End Try
 
@@ -340,7 +340,7 @@ Public Class TORTERIOGisDisplay
                     Ent.LineWeight = Me.getLineweight(Me.FillLineweight, Me.FillLineweightDefault, Row, AcadDocDB, True, True)
 
                 Catch ex As Exception
-                    TORTERIOMessaging.MessageAdd2("Error assigning properties to entity", ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
+                    TORTERIOMessaging.MessageAdd2(Exception_GeomSetProperties, ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
                     retval = False
                 End Try
 
@@ -778,14 +778,14 @@ Public Class TORTERIOGisDisplay
                 '<<IHK_id>>
                 'evaluated in row-context
 
-                Do While str2eval.Contains("<<") AndAlso str2eval.IndexOf(">>", str2eval.IndexOf("<<")) >= 0
+                Do While str2eval.Contains(FieldNameSep1) AndAlso str2eval.IndexOf(FieldNameSep2, str2eval.IndexOf(FieldNameSep1)) >= 0
 
                     ' This is the 1-based start of the field spec for Mid: the zero-based index of
                     ' "<<", plus 2 for the marker, plus 1. For "A<<NAME>>B" that is 1 + 2 + 1 = 4.
-                    Dim indFelgKennzStart As Integer = str2eval.IndexOf("<<") + "<<".Length + 1
+                    Dim indFelgKennzStart As Integer = str2eval.IndexOf(FieldNameSep1) + FieldNameSep1.Length + 1
                     ' This is the 1-based position of the first ">" behind the "<<", so end minus
                     ' start is the spec length: 8 - 4 = 4 gives "NAME".
-                    Dim indFelgKennzEnd As Integer = str2eval.IndexOf(">>", str2eval.IndexOf("<<")) + 1
+                    Dim indFelgKennzEnd As Integer = str2eval.IndexOf(FieldNameSep2, str2eval.IndexOf(FieldNameSep1)) + 1
 
                     Dim FelgKennz As String = Mid(str2eval, indFelgKennzStart, indFelgKennzEnd - indFelgKennzStart).Trim    '<<felgkennz>>    '<<IHK|'-TEXT'|2>>
 
@@ -1020,7 +1020,7 @@ Public Class TORTERIOGisDisplay
                                         Call TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(TrAct, blockRefObj.AttributeCollection, attName, attValue, False, False)
 
                                     Else
-                                        TORTERIOMessaging.MessageAdd2("Invalid syntax for block-attribute", Nothing, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
+                                        TORTERIOMessaging.MessageAdd2(Exception_BlockAttributes_IncorrectSyntax, Nothing, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
                                     End If
 
                                 Next
@@ -1171,7 +1171,7 @@ Public Class TORTERIOGisDisplay
                     End If
 
                 Catch ex As Exception
-                    TORTERIOMessaging.MessageAdd2("Error creating entity", ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
+                    TORTERIOMessaging.MessageAdd2(Exception_GeomCreation, ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
                     ' Nothing converts to ObjectId.Null here.
                     retval = Nothing
                 End Try
@@ -1218,7 +1218,7 @@ Public Class TORTERIOGisDisplay
                     End If
 
                 Catch ex As Exception
-                    TORTERIOMessaging.MessageAdd2("Error creating entity", ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
+                    TORTERIOMessaging.MessageAdd2(Exception_GeomCreation, ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
                     polylineIDs = Nothing
                 End Try
 
@@ -1276,7 +1276,7 @@ Public Class TORTERIOGisDisplay
                         PolygonIDs(PolygonIDs.GetUpperBound(0)) = newhatch.ObjectId
 
                     Catch ex As Exception
-                        TORTERIOMessaging.MessageAdd2("Error creating entity", ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
+                        TORTERIOMessaging.MessageAdd2(Exception_GeomCreation, ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
                         PolygonIDs = Nothing
                     End Try
                 End If
@@ -1296,7 +1296,7 @@ Public Class TORTERIOGisDisplay
                         PolygonIDs(PolygonIDs.GetUpperBound(0)) = newMPolygonID.ObjectId
 
                     Catch ex As Exception
-                        TORTERIOMessaging.MessageAdd2("Error creating entity", ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
+                        TORTERIOMessaging.MessageAdd2(Exception_GeomCreation, ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
                         PolygonIDs = Nothing
                     End Try
                 End If
@@ -1339,7 +1339,7 @@ Public Class TORTERIOGisDisplay
                         End If
 
                     Catch ex As Exception
-                        TORTERIOMessaging.MessageAdd2("Error creating entity", ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
+                        TORTERIOMessaging.MessageAdd2(Exception_GeomCreation, ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
                         PolygonIDs = Nothing
                     End Try
 

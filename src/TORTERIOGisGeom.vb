@@ -407,7 +407,7 @@ Public Class TORTERIOGisGeom
                         pExtents2D = New Extents2d(minX, minY, maxX, maxY)
                         pExtents2D_isValid = True
                     Else
-                        Throw New Exception("Invalid extents")
+                        Throw New Exception(Exception_Geom_InvalidExtents)
                     End If
                 End If
                 Return pExtents2D
@@ -480,7 +480,7 @@ Public Class TORTERIOGisGeom
                             End If
                         End If
                     Else
-                        Throw New Exception("Error: Curve with length=0")
+                        Throw New Exception(Exception_GeomExport_CurveHas0Length)
                     End If
                 End Using
             Else
@@ -628,7 +628,7 @@ Public Class TORTERIOGisGeom
                         pExtents2D = New Extents2d(minX, minY, maxX, maxY)
                         pExtents2D_isValid = True
                     Else
-                        Throw New Exception("Invalid extents")
+                        Throw New Exception(Exception_Geom_InvalidExtents)
                     End If
                 End If
                 Return pExtents2D
@@ -858,7 +858,7 @@ Public Class TORTERIOGisGeom
                         pExtents2D = New Extents2d(minX, minY, maxX, maxY)
                         pExtents2D_isValid = True
                     Else
-                        Throw New Exception("Invalid extents")
+                        Throw New Exception(Exception_Geom_InvalidExtents)
                     End If
                 End If
                 Return pExtents2D
