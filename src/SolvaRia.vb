@@ -1,7 +1,6 @@
 Imports System.Linq
 Imports Bricscad.ApplicationServices.Application
 Imports Bricscad.EditorInput
-Imports Bricscad.Windows
 
 ''' <summary>
 ''' Draws selected shapefiles into the active drawing. Display rules come either from one of two
@@ -49,7 +48,6 @@ Public Class SolvaRia
                 ' The document is read once, so every file draws into the document that was active
                 ' when the import started.
                 Dim oCurrentDoc As Bricscad.ApplicationServices.Document = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
-                Dim oGisDatasets As New List(Of TORTERIOGisDataset)
                 Try
                     For Each item As String In ShpFiles
                         TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Importing: " & System.IO.Path.GetFileNameWithoutExtension(item), True, False, True)
@@ -981,7 +979,6 @@ Public Class SolvaRia
 
                 ' Taken once, so every file draws into the document active at the start.
                 Dim oCurrentDoc As Bricscad.ApplicationServices.Document = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
-                Dim oGisDatasets As New List(Of TORTERIOGisDataset)
                 Try
                     For Each item As String In ShpFiles
                         TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Importing: " & System.IO.Path.GetFileNameWithoutExtension(item), True, False, True)

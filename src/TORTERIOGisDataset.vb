@@ -391,8 +391,6 @@ Partial Public Class TORTERIOGisDataset
 
         Dim tSuccess As Boolean = True
 
-        Dim tLastMessage As Long = TORTERIOMessaging.MessagesLastID()
-
         Dim tShpName As String = ""
         Dim tGisType As GisType
         Dim tGisSubType As GisSubType
@@ -494,7 +492,6 @@ Partial Public Class TORTERIOGisDataset
                 'Allege Records in Datentab. eintragen
                 Dim tEnum As EGIS.ShapeFileLib.ShapeFileEnumerator = tShpReader.GetShapeFileEnumerator
 
-                Dim tStartRec As Integer = 0
                 Dim tFieldnames As String() = tDbfReader.GetFieldNames
 
                 ' Shape record i is paired with DBF record i, so both files must hold the records
@@ -525,9 +522,9 @@ Partial Public Class TORTERIOGisDataset
                                 ' Z values arrive as Single. Array.Copy widens them into a Double
                                 ' array of the same length, e.g. upper bound 2 gives three
                                 ' elements.
-                                Dim pez As Double() = New Double(tZValues.GetUpperBound(0)) {}
-                                Array.Copy(tZValues, pez, tZValues.Length)
-                                tRow(FieldName_GeomObj) = New TORTERIOGisGeom.GisPointArr(tGeomShp(0), pez, True)
+                                Dim tZValuesDbl As Double() = New Double(tZValues.GetUpperBound(0)) {}
+                                Array.Copy(tZValues, tZValuesDbl, tZValues.Length)
+                                tRow(FieldName_GeomObj) = New TORTERIOGisGeom.GisPointArr(tGeomShp(0), tZValuesDbl, True)
                             ElseIf tGisSubType = GisSubType.XYM Then
                                 Dim tMValues As Double() = tShpReader.GetShapeMDataD(i)(0)
                                 tRow(FieldName_GeomObj) = New TORTERIOGisGeom.GisPointArr(tGeomShp(0), tMValues, False)
@@ -758,7 +755,7 @@ Partial Public Class TORTERIOGisDataset
             Dim tShpWriter As EGIS.ShapeFileLib.ShapeFileWriter = Nothing
             Try
                 'shp erzeugen
-                Dim tFieldDescs As EGIS.ShapeFileLib.DbfFieldDesc() = getDbfFieldDescriptionsExternal(ExportInternalColumns, reduceColnamesTo10, 10)
+                Dim tFieldDescs As EGIS.ShapeFileLib.DbfFieldDesc() = getDbfFieldDescriptionsExternal(ExportInternalColumns, reduceColnamesTo10, FieldName_maxLen)
                 tShpWriter = EGIS.ShapeFileLib.ShapeFileWriter.CreateWriter(IO.Path.GetDirectoryName(FileName), IO.Path.GetFileNameWithoutExtension(FileName), getShpTypeExternal, tFieldDescs)
                 '--> Write Datasets
                 For Each tRow As DataRow In pDataTable.Rows
@@ -946,17 +943,17 @@ Partial Public Class TORTERIOGisDataset
                 For i As Integer = 0 To tEndChars.Length - 1
                     Dim tNameNew As String = tNameWithoutCharLastCol & Mid(tEndChars, i + 1, 1)
                     '--> check if colname already exists
-                    Dim tValid As Boolean = False
+                    Dim tNameExists As Boolean = False
                     ' A candidate is taken only if no column in the table already has that name.
                     ' The column being renamed still carries its long name, so it never blocks
                     ' itself.
                     For Each tInnerCol As DataColumn In Columns
                         If tInnerCol.ColumnName = tNameNew Then
-                            tValid = True
+                            tNameExists = True
                             Exit For
                         End If
                     Next
-                    If Not tValid Then
+                    If Not tNameExists Then
                         tCol.ColumnName = tNameNew
                         Exit For
                     Else
@@ -1002,13 +999,13 @@ Partial Public Class TORTERIOGisDataset
                 tAcDb = AcadDoc.Database
                 tTrAct = tAcDb.TransactionManager.StartTransaction
                 '--> write into modelspace                
-                Dim tBlTable As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tTrAct, tAcDb, OpenMode.ForWrite)
+                Dim tModSp As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tTrAct, tAcDb, OpenMode.ForWrite)
 
                 Dim tObjIDs As ObjectId() = {}
                 '--> iterate rows
                 For Each tRow As DataRow In pDataTable.Rows
                     Dim tGeom As TORTERIOGisGeom.GisGeomBase = CType(tRow.Item(FieldName_GeomObj), TORTERIOGisGeom.GisGeomBase)
-                    Dim tDrawResult As ObjectId() = tGeom.drawGeom(tTrAct, tBlTable, DisplayProps, tRow, createEEDfromRowData)
+                    Dim tDrawResult As ObjectId() = tGeom.drawGeom(tTrAct, tModSp, DisplayProps, tRow, createEEDfromRowData)
                     ' Appends this row's IDs at the end. For example, 3 existing and 2 new IDs
                     ' give upper bound 4, and the copy starts at index 3. A row that failed to
                     ' draw (Nothing, already reported) adds none.
@@ -1186,7 +1183,7 @@ Partial Public Class TORTERIOGisDataset
         Else
             Try
                 Dim tNewRow As DataRow = pDataTable.NewRow
-                tNewRow(FieldName_GeomObj) = CType(GeomObj, TORTERIOGisGeom.GisGeomBase)
+                tNewRow(FieldName_GeomObj) = GeomObj
                 '--> add new record to table
                 pDataTable.Rows.Add(tNewRow)
                 tVal = tNewRow
@@ -1216,7 +1213,7 @@ Partial Public Class TORTERIOGisDataset
                 End If
                 '--> new Row
                 Dim tNewRow As DataRow = pDataTable.NewRow
-                tNewRow(FieldName_GeomObj) = CType(GeomObj, TORTERIOGisGeom.GisGeomBase)
+                tNewRow(FieldName_GeomObj) = GeomObj
                 '--> add values if data is present
                 If AttributiveData IsNot Nothing Then
                     For Each tCol As DataColumn In AttributiveData.Table.Columns
@@ -1402,7 +1399,7 @@ Partial Public Class TORTERIOGisDataset
     Private Sub addRecord_EvalTextProperties(ByRef Row As DataRow, ByRef TextObj As DBText)
         setFieldVal(Row, FieldName_GeomTextValue, TextObj.TextString)
         ' Radians to degrees, e.g. π/2 gives 90.
-        setFieldVal(Row, FieldName_GeomRotDegree, CDbl((TextObj.Rotation * 180) / Math.PI))
+        setFieldVal(Row, FieldName_GeomRotDegree, (TextObj.Rotation * 180) / Math.PI)
         setFieldVal(Row, FieldName_GeomTextSize, TextObj.Height)
         setFieldVal(Row, FieldName_GeomTextStyle, TextObj.TextStyleName)
         ' TEXTALIGN is the vertical letter followed by the horizontal one, e.g. top right gives
@@ -1441,7 +1438,7 @@ Partial Public Class TORTERIOGisDataset
     Private Sub addRecord_EvalBlRefProperties(ByRef Row As DataRow, ByRef BlRef As BlockReference, ByRef TrAct As Transaction, ExportAttValues As Boolean, ExportBlRefTextContent As Boolean)
         'BlockName
         setFieldVal(Row, FieldName_GeomBlockName, BlRef.Name)
-        setFieldVal(Row, FieldName_GeomRotDegree, CDbl((BlRef.Rotation * 180) / Math.PI))
+        setFieldVal(Row, FieldName_GeomRotDegree, (BlRef.Rotation * 180) / Math.PI)
         setFieldVal(Row, FieldName_GeomBlockScaleX, BlRef.ScaleFactors.X)
         setFieldVal(Row, FieldName_GeomBlockScaleY, BlRef.ScaleFactors.Y)
         setFieldVal(Row, FieldName_GeomBlockScaleZ, BlRef.ScaleFactors.Z)
@@ -1620,9 +1617,9 @@ Partial Public Class TORTERIOGisDataset
 
                 Select Case tColumn.DataType
                     Case GetType(String)
-                        Row.Item(Fieldname) = CStr(NewValue.ToString)
+                        Row.Item(Fieldname) = NewValue.ToString
                     Case GetType(Double)
-                        Row.Item(Fieldname) = CDbl(TORTERIOGisGlobals.StrToDbl(NewValue.ToString))
+                        Row.Item(Fieldname) = TORTERIOGisGlobals.StrToDbl(NewValue.ToString)
                     Case GetType(Integer)
                         Row.Item(Fieldname) = Integer.Parse(NewValue.ToString)
                     Case GetType(Boolean)
@@ -1669,7 +1666,6 @@ Partial Public Class TORTERIOGisDataset
             If Row Is Nothing Then
                 TORTERIOMessaging.MessageAdd2(Exception_DataTable_RowNotInitialized)
             Else
-                Dim tColumn As DataColumn = Nothing
                 If Not pDataTable.Columns.Contains(Fieldname) Then
                     tVal = Nothing
                 Else
