@@ -221,10 +221,9 @@ Public Class TORTERIOGisDisplay
                             ' this row meets the expression. The table needs a TORTERIOGeomID
                             ' column; without it, or with a malformed expression, Compute throws
                             ' and the rule does not match.
-                            Dim expr As String = "min(TORTERIOGeomID)"
-                            Dim filter As String = filterExp
+                            Dim expr As String = "min(" & FieldName_GeomID & ")"
                             Try
-                                FilterIsTrue = Not IsDBNull(RowTB.Compute(expr, filter))
+                                FilterIsTrue = Not IsDBNull(RowTB.Compute(expr, filterExp))
                             Catch ex As Exception
                                 FilterIsTrue = False
                             End Try
@@ -454,8 +453,7 @@ Public Class TORTERIOGisDisplay
                                 Case Else
 
                                     Try
-                                        Dim ww As LineWeight = CType(CInt(TORTERIOGisGlobals.StrToDbl(PropValStr) * 100.0), LineWeight)
-                                        retval = ww
+                                        retval = CType(CInt(TORTERIOGisGlobals.StrToDbl(PropValStr) * 100.0), LineWeight)
                                         resultisvalid = True
                                     Catch ex As Exception
                                         ' A conversion failure is reported, and the default is
@@ -567,14 +565,14 @@ Public Class TORTERIOGisDisplay
             Private Function getEntRotation(ByRef row As DataRow) As Double
 
                 Dim retval As Double = Me.EntRotDefault
-                Dim degree As Double
+                Dim rotation As Double
                 Dim resultisvalid As Boolean = False
 
                 If Not resultisvalid Then
                     If Not String.IsNullOrEmpty(Me.EntRotationDegree) Then
                         Try
-                            degree = TORTERIOGisGlobals.StrToDbl(Me.getString(EntRotationDegree, row))
-                            degree = degree * Math.PI / 180.0
+                            rotation = TORTERIOGisGlobals.StrToDbl(Me.getString(EntRotationDegree, row))
+                            rotation = rotation * Math.PI / 180.0
                             resultisvalid = True
                         Catch ex As Exception
                             resultisvalid = False
@@ -585,7 +583,7 @@ Public Class TORTERIOGisDisplay
                 If Not resultisvalid Then
                     If Not String.IsNullOrEmpty(Me.EntRotationRad) Then
                         Try
-                            degree = TORTERIOGisGlobals.StrToDbl(Me.getString(EntRotationRad, row))
+                            rotation = TORTERIOGisGlobals.StrToDbl(Me.getString(EntRotationRad, row))
                             resultisvalid = True
                         Catch ex As Exception
                             resultisvalid = False
@@ -594,7 +592,7 @@ Public Class TORTERIOGisDisplay
                 End If
 
                 If resultisvalid Then
-                    retval = degree
+                    retval = rotation
                 End If
 
                 Return retval
@@ -643,8 +641,7 @@ Public Class TORTERIOGisDisplay
                 If Not String.IsNullOrEmpty(Me.TextSize) Then
 
                     Try
-                        Dim th As Double = TORTERIOGisGlobals.StrToDbl(Me.getString(TextSize, row))
-                        retval = th
+                        retval = TORTERIOGisGlobals.StrToDbl(Me.getString(TextSize, row))
                     Catch ex As Exception
                         retval = Me.TextSizeDefault
                     End Try
@@ -664,8 +661,7 @@ Public Class TORTERIOGisDisplay
 
                 If Not String.IsNullOrEmpty(Me.FillPatternScale) Then
                     Try
-                        Dim fps As Double = TORTERIOGisGlobals.StrToDbl(Me.getString(FillPatternScale, row))
-                        retval = fps
+                        retval = TORTERIOGisGlobals.StrToDbl(Me.getString(FillPatternScale, row))
                     Catch ex As Exception
                         TORTERIOMessaging.MessageAdd2("Invalid Hatch Pattern Scale (" & Me.FillPatternScale & ")", Nothing, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
                         retval = Me.FillPatternScaleDefault
@@ -782,19 +778,19 @@ Public Class TORTERIOGisDisplay
 
                     ' This is the 1-based start of the field spec for Mid: the zero-based index of
                     ' "<<", plus 2 for the marker, plus 1. For "A<<NAME>>B" that is 1 + 2 + 1 = 4.
-                    Dim indFelgKennzStart As Integer = str2eval.IndexOf(FieldNameSep1) + FieldNameSep1.Length + 1
+                    Dim indFieldSpecStart As Integer = str2eval.IndexOf(FieldNameSep1) + FieldNameSep1.Length + 1
                     ' This is the 1-based position of the first ">" behind the "<<", so end minus
                     ' start is the spec length: 8 - 4 = 4 gives "NAME".
-                    Dim indFelgKennzEnd As Integer = str2eval.IndexOf(FieldNameSep2, str2eval.IndexOf(FieldNameSep1)) + 1
+                    Dim indFieldSpecEnd As Integer = str2eval.IndexOf(FieldNameSep2, str2eval.IndexOf(FieldNameSep1)) + 1
 
-                    Dim FelgKennz As String = Mid(str2eval, indFelgKennzStart, indFelgKennzEnd - indFelgKennzStart).Trim    '<<felgkennz>>    '<<IHK|'-TEXT'|2>>
+                    Dim FieldSpec As String = Mid(str2eval, indFieldSpecStart, indFieldSpecEnd - indFieldSpecStart).Trim    '<<fieldspec>>    '<<IHK|'-TEXT'|2>>
 
-                    Dim FelgKennzSplitStr As String() = {FelgKennz}
+                    Dim FieldSpecSplitStr As String() = {FieldSpec}
                     ' The spec may carry a start part and an end part separated by "|". The first
                     ' part is always the column name.
-                    If FelgKennz.Contains("|") Then FelgKennzSplitStr = FelgKennz.Split("|"c)
+                    If FieldSpec.Contains("|") Then FieldSpecSplitStr = FieldSpec.Split("|"c)
 
-                    Dim FName As String = FelgKennzSplitStr(0)
+                    Dim FName As String = FieldSpecSplitStr(0)
                     Dim evalStr As String = ""
                     If Row.Table.Columns.Contains(FName) Then
                         evalStr = Row(FName).ToString.Trim
@@ -805,11 +801,11 @@ Public Class TORTERIOGisDisplay
 
                     ' Slicing only applies when a start or end part exists and the value is not
                     ' empty. An empty value replaces the marker by "".
-                    If FelgKennzSplitStr.Length > 1 AndAlso Not String.IsNullOrEmpty(evalStr) Then
+                    If FieldSpecSplitStr.Length > 1 AndAlso Not String.IsNullOrEmpty(evalStr) Then
 
                         Dim evalStr_startIdx As Integer = 0
-                        If FelgKennzSplitStr.Length > 1 Then
-                            Dim t As String = FelgKennzSplitStr(1).Trim
+                        If FieldSpecSplitStr.Length > 1 Then
+                            Dim t As String = FieldSpecSplitStr(1).Trim
                             If t.StartsWith("'") AndAlso t.EndsWith("'") Then   'Value must be delimitered by "'"
                                 ' A quoted start text cuts after its first occurrence: zero-based
                                 ' index, plus 1 for Mid, plus 1 to skip a one-character delimiter.
@@ -828,8 +824,8 @@ Public Class TORTERIOGisDisplay
                         End If
 
                         Dim evalStr_endIdx As Integer = -1
-                        If FelgKennzSplitStr.Length > 2 Then
-                            Dim t As String = FelgKennzSplitStr(2).Trim
+                        If FieldSpecSplitStr.Length > 2 Then
+                            Dim t As String = FieldSpecSplitStr(2).Trim
                             If t.StartsWith("'") AndAlso t.EndsWith("'") Then   'Value must be delimitered by "'"
                                 ' A quoted end text keeps the part before it, searched in the
                                 ' already shortened value.
@@ -847,7 +843,7 @@ Public Class TORTERIOGisDisplay
 
                     ' Replace swaps every copy of the same marker, as it stands with any spaces, at
                     ' once. The loop ends when no "<<" with a ">>" behind it is left.
-                    str2eval = Replace(str2eval, Mid(str2eval, indFelgKennzStart - 2, indFelgKennzEnd - indFelgKennzStart + 4), evalStr)
+                    str2eval = Replace(str2eval, Mid(str2eval, indFieldSpecStart - 2, indFieldSpecEnd - indFieldSpecStart + 4), evalStr)
 
                 Loop
 
@@ -1287,13 +1283,13 @@ Public Class TORTERIOGisDisplay
                 If Me.FillMPolygonUse Then
                     Try
 
-                        Dim newMPolygonID As MPolygon = GisEnt.getAsMPolygon
-                        ModSP.AppendEntity(newMPolygonID)
-                        TrAct.AddNewlyCreatedDBObject(newMPolygonID, True)
-                        setFillProperties(TrAct, ModSP.Database, newMPolygonID, Row)
+                        Dim newMPolygon As MPolygon = GisEnt.getAsMPolygon
+                        ModSP.AppendEntity(newMPolygon)
+                        TrAct.AddNewlyCreatedDBObject(newMPolygon, True)
+                        setFillProperties(TrAct, ModSP.Database, newMPolygon, Row)
 
                         ReDim Preserve PolygonIDs(If(PolygonIDs Is Nothing, 0, PolygonIDs.Length))
-                        PolygonIDs(PolygonIDs.GetUpperBound(0)) = newMPolygonID.ObjectId
+                        PolygonIDs(PolygonIDs.GetUpperBound(0)) = newMPolygon.ObjectId
 
                     Catch ex As Exception
                         TORTERIOMessaging.MessageAdd2(Exception_GeomCreation, ex, TORTERIOMessaging.MsgTypes.AllAndInfo, False, Nothing)
@@ -1452,10 +1448,10 @@ Public Class TORTERIOGisDisplay
                 ' into the unknown-type branch.
                 If t = GetType(TORTERIOGisGeom.GisPoint) Then
                     '*************************************************************************************
-                    Dim gp As ObjectId = DispPropItem.createGisPoint(Tract, ModSP, CType(GisEnt, TORTERIOGisGeom.GisPoint), Row)
-                    If gp.IsValid Then
+                    Dim dbgp As ObjectId = DispPropItem.createGisPoint(Tract, ModSP, CType(GisEnt, TORTERIOGisGeom.GisPoint), Row)
+                    If dbgp.IsValid Then
                         ReDim retval(0)
-                        retval(0) = gp
+                        retval(0) = dbgp
                     End If
                 ElseIf t = GetType(TORTERIOGisGeom.GisPointArr) Then
                     '*************************************************************************************
