@@ -462,15 +462,14 @@ Public Class TORTERIOGisGeom
             If VertexColl IsNot Nothing AndAlso VertexColl.Count > 2 Then
                 ' Temporary polyline outside the database, disposed after use.
                 Using PlSeg As New Teigha.DatabaseServices.Polyline
-                    Dim PlSeg_Last As Teigha.DatabaseServices.BulgeVertex = Nothing
                     Dim i As Integer = 0
                     For Each V As BulgeVertex In VertexColl
-                        PlSeg.AddVertexAt(i, V.Vertex, CDbl(V.Bulge), 0, 0)
+                        PlSeg.AddVertexAt(i, V.Vertex, V.Bulge, 0, 0)
                         i += 1
                     Next
                     If isClosed Then PlSeg.Closed = True
                     If PlSeg.GetDistanceAtParameter(PlSeg.EndParam) > TORTERIOGisGlobals.Tolerance Then
-                        Dim CurvePnts As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(CType(PlSeg, Curve), TORTERIOGisGlobals.ToleranceCurveSegChord, TORTERIOGisGlobals.Tolerance)
+                        Dim CurvePnts As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(PlSeg, TORTERIOGisGlobals.ToleranceCurveSegChord, TORTERIOGisGlobals.Tolerance)
                         If CurvePnts IsNot Nothing AndAlso CurvePnts.Count > 1 Then
                             For Each Pnt As Point3d In CurvePnts
                                 pPolylineItem.Add(New GisPoint(Pnt))
@@ -652,7 +651,6 @@ Public Class TORTERIOGisGeom
                 Pnt.X < Me.Extents2D.MaxPoint.X AndAlso
                 Pnt.Y < Me.Extents2D.MaxPoint.Y Then
                 Dim PolAngle As Double = 0
-                Dim AngleDif As Double = 0
                 Dim AngleDifNorm As Double = 0
                 ' Sums the signed angle each edge sweeps as seen from Pnt.
                 Dim AngleFirst As Double = TORTERIOGisGlobals.AngleFromXAxis(Pnt, Me.pPolylineItem(0))
@@ -673,8 +671,7 @@ Public Class TORTERIOGisGeom
                 Next
                 ' Closes the loop from the last vertex back to the first. With a repeated first
                 ' point this adds zero.
-                AngleDif = AngleFirst - AngleLast
-                AngleDifNorm = AngleDif
+                AngleDifNorm = AngleFirst - AngleLast
                 If AngleDifNorm <= TORTERIOGisGlobals.PINeg Then
                     AngleDifNorm += TORTERIOGisGlobals.PI2
                 ElseIf AngleDifNorm > TORTERIOGisGlobals.PI Then
@@ -1182,15 +1179,15 @@ Public Class TORTERIOGisGeom
                             ' Unsupported edge types leave Ent Nothing and contribute no points to
                             ' the loop.
                             If Ent IsNot Nothing Then
-                                If CType(Ent, Curve).StartPoint.Y >= 337811 AndAlso CType(Ent, Curve).StartPoint.Y <= 337905 OrElse
-                                    CType(Ent, Curve).EndPoint.Y >= 337811 AndAlso CType(Ent, Curve).EndPoint.Y <= 337905 Then
+                                If Ent.StartPoint.Y >= 337811 AndAlso Ent.StartPoint.Y <= 337905 OrElse
+                                    Ent.EndPoint.Y >= 337811 AndAlso Ent.EndPoint.Y <= 337905 Then
                                     Debug.Print("should not occur")
                                 Else
                                     Debug.Print("should go this way")
                                 End If
 
                                 '' *** Segment ***
-                                Dim PntsC As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(CType(Ent, Curve), TORTERIOGisGlobals.Tolerance * 100, TORTERIOGisGlobals.Tolerance)
+                                Dim PntsC As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(Ent, TORTERIOGisGlobals.Tolerance * 100, TORTERIOGisGlobals.Tolerance)
                                 Dim PntsC2 As New Point3dCollection
                                 If Clockwise Then
                                     For j As Integer = PntsC.Count - 1 To 0 Step -1
@@ -1215,15 +1212,15 @@ Public Class TORTERIOGisGeom
                         Next
                         ' Loops with fewer than three points are skipped without a message.
                         If Pnts3d IsNot Nothing AndAlso Pnts3d.Count > 2 Then
-                            Dim CurveColl As New BulgeVertexCollection
+                            Dim VertexColl As New BulgeVertexCollection
                             For Each Pnt As Point3d In Pnts3d
                                 ' Points are flattened with Convert2d against PlaneXY, so Z is
                                 ' dropped.
                                 Dim Pnt2d As Point2d = Pnt.Convert2d(TORTERIOGisGeom.PlaneXY)
                                 Dim BV As New BulgeVertex(Pnt2d, 0)
-                                CurveColl.Add(BV)
+                                VertexColl.Add(BV)
                             Next
-                            MPoly.AppendMPolygonLoop(CurveColl, True, 0.00001)
+                            MPoly.AppendMPolygonLoop(VertexColl, True, 0.00001)
                         End If
                     End If
                 Next
@@ -1258,32 +1255,32 @@ Public Class TORTERIOGisGeom
                             Select Case Curve.GetType.Name
                                 Case GetType(Polyline).Name
                                     If isDatabasePl Then
-                                        Dim Pl2 As New MPolygon
-                                        Pl2.AppendMPolygonLoop(CType(Curve, Polyline).getBulgeArr, True, TORTERIOGisGlobals.Tolerance)
-                                        MPoly = Pl2
+                                        Dim MPolyNew As New MPolygon
+                                        MPolyNew.AppendMPolygonLoop(CType(Curve, Polyline).getBulgeArr, True, TORTERIOGisGlobals.Tolerance)
+                                        MPoly = MPolyNew
                                     Else
                                         ' Only the clone gets the Closed flag, and the source
                                         ' curve is left unchanged.
                                         Dim CurvePl As Polyline = CType(Curve.Clone, Polyline)
                                         CurvePl.Closed = True
-                                        Dim Pl As New MPolygon
-                                        Pl.AppendLoopFromBoundary(CurvePl, True, TORTERIOGisGlobals.Tolerance)
-                                        MPoly = Pl
+                                        Dim MPolyNew As New MPolygon
+                                        MPolyNew.AppendLoopFromBoundary(CurvePl, True, TORTERIOGisGlobals.Tolerance)
+                                        MPoly = MPolyNew
                                     End If
                                 Case GetType(Polyline2d).Name
                                     If isDatabasePl Then
-                                        Dim Pl2 As New MPolygon
-                                        Pl2.AppendMPolygonLoop(CType(Curve, Polyline2d).getBulgeArr, True, TORTERIOGisGlobals.Tolerance)
-                                        MPoly = Pl2
+                                        Dim MPolyNew As New MPolygon
+                                        MPolyNew.AppendMPolygonLoop(CType(Curve, Polyline2d).getBulgeArr, True, TORTERIOGisGlobals.Tolerance)
+                                        MPoly = MPolyNew
                                     Else
                                         Dim CurvePl As Polyline2d = CType(Curve.Clone, Polyline2d)
                                         CurvePl.Closed = True
-                                        Dim Pl As New MPolygon
-                                        Pl.AppendLoopFromBoundary(CurvePl, True, TORTERIOGisGlobals.Tolerance)
-                                        MPoly = Pl
+                                        Dim MPolyNew As New MPolygon
+                                        MPolyNew.AppendLoopFromBoundary(CurvePl, True, TORTERIOGisGlobals.Tolerance)
+                                        MPoly = MPolyNew
                                     End If
                                 Case GetType(Polyline3d).Name
-                                    Dim Pl As New MPolygon
+                                    Dim MPolyNew As New MPolygon
                                     Dim CurvePl As Polyline3d = CType(Curve, Polyline3d)
                                     Dim Pl2 As New Polyline
                                     Dim Pnt As Point2d
@@ -1294,12 +1291,12 @@ Public Class TORTERIOGisGeom
                                         Pl2.AddVertexAt(CInt(i), Pnt, 0, 0, 0)
                                     Next
                                     Pl2.Closed = True
-                                    Pl.AppendLoopFromBoundary(Pl2, True, TORTERIOGisGlobals.Tolerance)
-                                    MPoly = Pl
+                                    MPolyNew.AppendLoopFromBoundary(Pl2, True, TORTERIOGisGlobals.Tolerance)
+                                    MPoly = MPolyNew
                                 Case GetType(Circle).Name
-                                    Dim Pl As New MPolygon
-                                    Pl.AppendLoopFromBoundary(CType(Curve, Circle), False, TORTERIOGisGlobals.Tolerance)
-                                    MPoly = Pl
+                                    Dim MPolyNew As New MPolygon
+                                    MPolyNew.AppendLoopFromBoundary(CType(Curve, Circle), False, TORTERIOGisGlobals.Tolerance)
+                                    MPoly = MPolyNew
                                 Case Else
                                     MessageAdd2("Entity not supported (" & Curve.GetType.Name & ")", Nothing, MsgTypes.Undefined, False, Nothing)
                             End Select
