@@ -40,9 +40,9 @@ Public Class SolvaRia
                 ' the two-letter names. The properties are built once and reused for every file in
                 ' the selection.
                 If asCarlo Then
-                    gisDispProps = getDmkDispProps_DKMCARLO()
+                    gisDispProps = getDkmDispProps_DKMCARLO()
                 Else
-                    gisDispProps = getDmkDispProps_DKMOLD()
+                    gisDispProps = getDkmDispProps_DKMOLD()
                 End If
 
                 ' The document is read once, so every file draws into the document that was active
@@ -151,7 +151,7 @@ Public Class SolvaRia
     ''' Get GisDisplayProperties
     ''' </summary>
     ''' <returns></returns>
-    Public Shared Function getDmkDispProps_DKMCARLO() As TORTERIOGisDisplay.GisDisplayProperties
+    Public Shared Function getDkmDispProps_DKMCARLO() As TORTERIOGisDisplay.GisDisplayProperties
         Dim oGisDispProps As New TORTERIOGisDisplay.GisDisplayProperties
         ' Template for every layer name in this scheme. The six "?" are replaced by a
         ' six-character feature code, so "GG___P" gives "K_AL_DK_GG___P_LP$KA_0_$".
@@ -520,8 +520,8 @@ Public Class SolvaRia
     ''' Get GisDisplayProperties
     ''' </summary>
     ''' <returns></returns>
-    Public Shared Function getDmkDispProps_DKMOLD() As TORTERIOGisDisplay.GisDisplayProperties
-        ' Same file filters, expressions, blocks and texts as getDmkDispProps_DKMCARLO. Only the
+    Public Shared Function getDkmDispProps_DKMOLD() As TORTERIOGisDisplay.GisDisplayProperties
+        ' Same file filters, expressions, blocks and texts as getDkmDispProps_DKMCARLO. Only the
         ' layer names differ: plain two-letter codes replace the prefixed template.
         Dim oGisDispProps As New TORTERIOGisDisplay.GisDisplayProperties
 

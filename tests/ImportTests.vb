@@ -37,7 +37,7 @@ Public Class ImportTests
 
     <Fact>
     Public Sub DkmImport_TwoLetterLayers()
-        Dim Doc As Bricscad.ApplicationServices.Document = DkmImport(SolvaRia.getDmkDispProps_DKMOLD)
+        Dim Doc As Bricscad.ApplicationServices.Document = DkmImport(SolvaRia.getDkmDispProps_DKMOLD)
         Dim Ents As List(Of Entity) = Drawn(Doc)
         Dim Block As BlockReference = Ents.OfType(Of BlockReference).Single
         Assert.Equal("GN2", Block.Name)
@@ -53,7 +53,7 @@ Public Class ImportTests
 
     <Fact>
     Public Sub DkmImport_PrefixedLayers()
-        Dim Doc As Bricscad.ApplicationServices.Document = DkmImport(SolvaRia.getDmkDispProps_DKMCARLO)
+        Dim Doc As Bricscad.ApplicationServices.Document = DkmImport(SolvaRia.getDkmDispProps_DKMCARLO)
         Dim Ents As List(Of Entity) = Drawn(Doc)
         Assert.Equal("K_AL_DK_GN___B_LP$KA_0_$", Ents.OfType(Of BlockReference).Single.Layer)
         Assert.Equal({"K_AL_DK_KG___L_LP$KA_0_$", "K_AL_DK_BG___L_LP$KA_0_$"}, Ents.OfType(Of Polyline).Select(Function(P) P.Layer))
@@ -117,7 +117,7 @@ Public Class ImportTests
     Public Sub Import_RecordAsExtendedData()
         Dim Doc As Bricscad.ApplicationServices.Document = NewDocument()
         Dim Dataset As TORTERIOGisDataset = TORTERIOGisDataset.getDatasetFromSHP(DkmFiles()(1))
-        Assert.True(Dataset.drawObjects(Doc, SolvaRia.getDmkDispProps_DKMOLD, True))
+        Assert.True(Dataset.drawObjects(Doc, SolvaRia.getDkmDispProps_DKMOLD, True))
         Dim XData As List(Of String) = Drawn(Doc).First.XData.Select(Function(V) CStr(V.Value)).ToList
         Assert.Equal("TORTERIOGisGeom_RowData", XData(0))
         Assert.Equal("TABLENAME:K1VGG", XData(1))
