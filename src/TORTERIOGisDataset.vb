@@ -1113,9 +1113,9 @@ Partial Public Class TORTERIOGisDataset
                 If tSuccess AndAlso pGisType = GisType.Polygon Then
                     'geom
                     tObj = CType(TrAct.GetObject(ObjID, OpenMode.ForRead), Entity)
-                    Dim tCurve As Curve = CType(tObj, Curve)
-                    '--> check if closed
-                    tSuccess = tCurve.Closed OrElse tCurve.StartPoint.DistanceTo(tCurve.EndPoint) <= TORTERIOGisGlobals.Tolerance
+                    Dim tCurve As Curve = TryCast(tObj, Curve)
+                    '--> check if closed (MPolygons and hatches are closed)
+                    If tCurve IsNot Nothing Then tSuccess = tCurve.Closed OrElse tCurve.StartPoint.DistanceTo(tCurve.EndPoint) <= TORTERIOGisGlobals.Tolerance
                 End If
 
                 If tSuccess AndAlso tObj Is Nothing Then
