@@ -177,7 +177,7 @@ Public Class DatasetTests
             End Sub)
     End Sub
 
-    ''' <summary>An MPolygon and a hatch, added by their ids, are closed polygons with their layer fields.</summary>
+    ''' <summary>A closed polyline, an MPolygon and a hatch, added by their ids, are polygons with their layer fields.</summary>
     <Fact>
     Public Sub AddRecord_ById_MPolygonAndHatch()
         Dim Ds As New TORTERIOGisDataset("ById", TORTERIOGisDataset.GisType.Polygon, XY)
@@ -185,12 +185,12 @@ Public Class DatasetTests
             Sub(Tr, Db, ModSp)
                 Dim Fill As New Hatch
                 Fill.AppendLoop(HatchLoopTypes.Outermost Or HatchLoopTypes.Polyline, New Point2dCollection From {New Point2d(20, 0), New Point2d(30, 0), New Point2d(30, 10), New Point2d(20, 10)}, New DoubleCollection)
-                For Each Ent As Entity In {New TORTERIOGisGeom.GisPolygon(CType(Pline(True, 0, 0, 4, 0, 4, 4, 0, 4), Curve)).getAsMPolygon, Fill}
+                For Each Ent As Entity In {Pline(True, 0, 0, 4, 0, 4, 4, 0, 4), TORTERIOGisGeom.GisPolygon.curveToMPolygon(Pline(True, 0, 0, 4, 0, 4, 4, 0, 4)), Fill}
                     Ds.addRecord(Tr, Add(Tr, ModSp, Ent).ObjectId, False, True, False, False)
                 Next
             End Sub)
-        Assert.Equal({16.0, 100.0}, Geoms(Of TORTERIOGisGeom.GisPolygon)(Ds).Select(Function(G) Math.Round(G.Area, 6)))
-        Assert.Equal({"0", "0"}, Ds.Rows.Cast(Of DataRow).Select(Function(R) Ds.getFieldVal(R, "LAYNAME")))
+        Assert.Equal({16.0, 16.0, 100.0}, Geoms(Of TORTERIOGisGeom.GisPolygon)(Ds).Select(Function(G) Math.Round(G.Area, 6)))
+        Assert.Equal({"0", "0", "0"}, Ds.Rows.Cast(Of DataRow).Select(Function(R) Ds.getFieldVal(R, "LAYNAME")))
     End Sub
 
     <Fact>
